@@ -1065,7 +1065,7 @@ Public Class cExtendedGraph
 
             Dim response = QuataNex.frmMessageBox.MessageBoxShow("DALDAREL Config - Data Export",
                 "Do you want to export only recorded data (Yes), all data (No) or cancel this operation (Cancel)?",
-                QuataNex.frmMessageBox.eButtons.YesNoCancel, 600, 128)
+                QuataNex.frmMessageBox.eButtons.CancelNoYes, 600, 128)
             If (response <> QuataNex.frmMessageBox.eResult.Yes AndAlso
                 response <> QuataNex.frmMessageBox.eResult.No) Then
                 Return False

@@ -454,9 +454,9 @@ Public Class cControlBox
         Me.BackColor = Color.Transparent
 
         'Create Button
-        MainControl = New cExtendedButton(ButtonText, Color.White, ControlBackColor, Owner, TextSize, TextAlign, mSize)
-        ' The button gets this box as owner and the size chosen in the constructor. Text is white
-        ' on ControlBackColor.
+        MainControl = New cExtendedButton(ButtonText, Color.White, CST_Default_Shadow_Opacity, Owner, TextSize, TextAlign, mSize)
+        ' The button gets this box as owner and the size chosen in the constructor. It is
+        ' highlighted in white, with the default shadow opacity.
         Me.Controls.Add(MainControl)
 
         'Add Separator
@@ -478,9 +478,9 @@ Public Class cControlBox
         If WhiteTextBox Then
             ' The at-rest image is passed twice, and the pressed image is tied to key 1. The white
             ' and normal styles differ only in their image set and the WhiteTextBox flag.
-            MainControl = New cExtendedComboBox(mListItems, My.Resources.ComboBoxWhite_AtRest, My.Resources.ComboBoxWhite_AtRest, New LinkedList(Of cExtendedPanel.cImageRegionPair)({New cExtendedPanel.cImageRegionPair(1, My.Resources.ComboBoxWhite_Pressed)}), My.Resources.ComboBoxWhite_Disabled, Color.White, ControlBackColor, WhiteTextBox, DefaultIndex, Owner, mSize)
+            MainControl = New cExtendedComboBox(mListItems, My.Resources.ComboBoxWhite_AtRest, My.Resources.ComboBoxWhite_AtRest, New LinkedList(Of cExtendedPanel.cImageRegionPair)({New cExtendedPanel.cImageRegionPair(1, My.Resources.ComboBoxWhite_Pressed)}), My.Resources.ComboBoxWhite_Disabled, Color.White, CST_Default_Shadow_Opacity, WhiteTextBox, DefaultIndex, Owner, mSize)
         Else
-            MainControl = New cExtendedComboBox(mListItems, My.Resources.ComboBox_AtRest, My.Resources.ComboBox_AtRest, New LinkedList(Of cExtendedPanel.cImageRegionPair)({New cExtendedPanel.cImageRegionPair(1, My.Resources.ComboBox_Pressed)}), My.Resources.ComboBox_Disabled, Color.White, ControlBackColor, WhiteTextBox, DefaultIndex, Owner, ControlSize)
+            MainControl = New cExtendedComboBox(mListItems, My.Resources.ComboBox_AtRest, My.Resources.ComboBox_AtRest, New LinkedList(Of cExtendedPanel.cImageRegionPair)({New cExtendedPanel.cImageRegionPair(1, My.Resources.ComboBox_Pressed)}), My.Resources.ComboBox_Disabled, Color.White, CST_Default_Shadow_Opacity, WhiteTextBox, DefaultIndex, Owner, ControlSize)
         End If
         Me.Controls.Add(MainControl)
 
@@ -501,7 +501,7 @@ Public Class cControlBox
         Me.BackColor = Color.Transparent
 
         'Create NumUpDown
-        MainControl = New cExtendedNumUpDown(mDefaultValue, mMinValue, mMaxValue, mSmallChange, mLargeChange, Color.White, ControlBackColor, Owner, mSize)
+        MainControl = New cExtendedNumUpDown(mDefaultValue, mMinValue, mMaxValue, mSmallChange, mLargeChange, Color.White, CST_Default_Shadow_Opacity, Owner, mSize)
         Me.Controls.Add(MainControl)
 
         'Add Separator
@@ -526,7 +526,7 @@ Public Class cControlBox
         Me.BackColor = Color.Transparent
 
         'Create Checkbox
-        MainControl = New cExtendedCheckbox(mDefaultValue, mText, Color.White, ControlBackColor, Owner, mSize)
+        MainControl = New cExtendedCheckbox(mDefaultValue, mText, Color.White, CST_Default_Shadow_Opacity, Owner, mSize)
         Me.Controls.Add(MainControl)
 
         'Add Separator

@@ -49,6 +49,31 @@ Public Class cExtendedCheckbox
     End Property
 
     ''' <summary>
+    ''' Starts unchecked whatever mDefaultValue is; cControlBox sets True afterwards through
+    ''' UpdateValue, so that the change is raised.
+    ''' </summary>
+    Public Sub New(ByVal mDefaultValue As Boolean, ByVal mText As String, ByVal mHighlight As Color, ByVal mShadowOpacity As Integer,
+                   Optional ByRef mOwner As cControlBox = Nothing,
+                   Optional ByVal mSize As cControlBox.eControlBoxSize = cControlBox.eControlBoxSize.Standard)
+        MyBase.New(My.Resources.Checkbox_AtRest, My.Resources.Checkbox_AtRest, New LinkedList(Of cImageRegionPair)({New cImageRegionPair(1, My.Resources.Checkbox_Pressed)}), My.Resources.Checkbox_Disabled, mHighlight, mShadowOpacity, mText, False, mOwner,
+                   My.Resources.CheckboxChecked_AtRest, My.Resources.CheckboxChecked_AtRest, New LinkedList(Of cImageRegionPair)({New cImageRegionPair(1, My.Resources.CheckboxChecked_Pressed)}), My.Resources.CheckboxChecked_Disabled, mSize)
+
+        Select Case mSize
+            Case cControlBox.eControlBoxSize.x2
+                MyBase.Size = cControlBox.DefaultSize_Checkbox_X2
+            Case cControlBox.eControlBoxSize.x3
+                MyBase.Size = cControlBox.DefaultSize_Checkbox_X3
+            Case cControlBox.eControlBoxSize.x4
+                MyBase.Size = cControlBox.DefaultSize_Checkbox_X4
+            Case Else
+                MyBase.Size = cControlBox.DefaultSize_Checkbox
+        End Select
+
+        _DefaultValue = mDefaultValue
+        _CurrentValue = CST_EXCHECKBOX_DEFAULT_VALUE
+    End Sub
+
+    ''' <summary>
     ''' Listeners hear only real changes; passing the current value just redraws the box.
     ''' </summary>
     Public Sub UpdateValue(ByVal NewValue As Boolean)

@@ -169,6 +169,37 @@ Public Class cExtendedNumUpDown
 
 
     ' ##### ========================================================================= ##### '
+    ' ##### Constructor
+
+    Public Sub New(mDefaultValue As Integer, mMinValue As Integer, mMaxValue As Integer, mSmallChange As Integer, mLargeChange As Integer,
+                   mHighlight As Color, mShadowOpacity As Integer,
+                   Optional ByRef mOwner As cControlBox = Nothing,
+                   Optional mSize As cControlBox.eControlBoxSize = cControlBox.eControlBoxSize.Standard)
+        MyBase.New(My.Resources.NumUpDown_AtRest, My.Resources.NumUpDown_AtRest,
+                   New LinkedList(Of cImageRegionPair)({New cImageRegionPair(1, My.Resources.NumUpDown_Pressed, cControlBox.DefaultRegionTopHalf.Clone),
+                                                         New cImageRegionPair(2, My.Resources.NumUpDown_Pressed, cControlBox.DefaultRegionBottomHalf.Clone)}),
+                   My.Resources.NumUpDown_Disabled, mHighlight, mShadowOpacity, Nothing, False, mOwner, Nothing, Nothing, Nothing, Nothing, mSize)
+
+        txtValueDisplay = New TextBox
+        RepeatTimer1 = New Timer
+        RepeatTimer2 = New Timer
+        RepeatTimers = {RepeatTimer1, RepeatTimer2}
+        RepeatRegions_First = New Boolean(1) {}
+        RepeatRegions_Active = New Boolean(1) {}
+        RepeatRegions_Count = New Integer(1) {}
+
+        _RepeatActive = True
+        _RepeatDelay_Initial = 500
+        _RepeatDelay_Held = 100
+        _RepeatCount_HeldFast = 10
+
+        InitPanel(DockStyle.Right, mSize)
+        InitNumUpDown(mDefaultValue, mMinValue, mMaxValue, mSmallChange, mLargeChange)
+        InitTextBox(mDefaultValue)
+    End Sub
+
+
+    ' ##### ========================================================================= ##### '
     ' ##### Methods
 
     Private Sub InitPanel(Optional DockState As DockStyle = DockStyle.Right, Optional mSize As cControlBox.eControlBoxSize = cControlBox.eControlBoxSize.Standard)
