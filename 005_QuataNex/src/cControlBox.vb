@@ -580,6 +580,8 @@ Public Class cControlBox
         MainControl.UpdateText(mText)
     End Sub
     Public Sub UpdateGenerateClick()
+        ' Raised as a left click on the main control that hit no region.
+        RaiseEvent eMainControl_Click(MainControl, New cExtendedPanel.ExPanelMouseEventArgs(New MouseEventArgs(MouseButtons.Left, 1, 0, 0, 0), CST_NoRegionSelected.ID, CST_NoRegionSelected.Region.Clone))
     End Sub
     'Combo ContextMenu
     Public Sub UpdateContextMenu_SingleItem(ByVal mIndex As Integer, ByVal mItem As cExtendedComboBox.sDataRow)
