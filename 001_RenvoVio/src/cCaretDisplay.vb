@@ -396,7 +396,7 @@ Public Class cCaretDisplay
             RingByName.Clear()
             Carets.Clear()
             CaretByName.Clear()
-            GC.WaitForFullGCComplete(1000)
+            GC.WaitForPendingFinalizers()
             Return True
         Catch ex As Exception
             Return False

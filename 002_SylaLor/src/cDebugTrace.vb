@@ -17,8 +17,21 @@ Public Class cDebugTrace
         Return True
     End Function
 
+    Private Shared _FilePath As String
+
+    ''' <summary>
+    ''' Switches the log to the file, appending, once it is known to be writable; otherwise the log
+    ''' stays as it was and False is returned.
+    ''' </summary>
     Public Shared Function InitLog(FilePath As String) As Boolean
-        Return False
+        Try
+            IO.File.AppendAllText(FilePath, "")
+        Catch ex As Exception
+            Return False
+        End Try
+        _FilePath = FilePath
+        _LogType = eLogType.File
+        Return True
     End Function
 
     ''' <summary>
@@ -27,21 +40,20 @@ Public Class cDebugTrace
     ''' </summary>
     <Conditional("DEBUG")>
     Public Shared Sub WriteLine(Text As String, Optional Header As Boolean = True, Optional Pre As Boolean = False, Optional Post As Boolean = False)
-        Select Case LogType
-
-            Case eLogType.Console
-                If Pre Then Console.WriteLine("")
-                If Header Then
-                    ' HH gives a 24-hour clock, and the stamp uses local time rather than UTC.
-                    Console.WriteLine(String.Format("{0} :: {1}", DateTime.Now.ToString("yyyy-MM-dd @ HH:mm:ss"), Text))
-                Else
-                    Console.WriteLine(Text)
-                End If
-                If Post Then Console.WriteLine("")
-
-            Case Else
-
-        End Select
+        Dim Output As IO.TextWriter = Console.Out
+        If LogType = eLogType.File Then Output = New IO.StreamWriter(_FilePath, True)
+        Try
+            If Pre Then Output.WriteLine("")
+            If Header Then
+                ' HH gives a 24-hour clock, and the stamp uses local time rather than UTC.
+                Output.WriteLine(String.Format("{0} :: {1}", DateTime.Now.ToString("yyyy-MM-dd @ HH:mm:ss"), Text))
+            Else
+                Output.WriteLine(Text)
+            End If
+            If Post Then Output.WriteLine("")
+        Finally
+            If LogType = eLogType.File Then Output.Dispose()
+        End Try
 
     End Sub
 

@@ -757,10 +757,10 @@ Public Class cPort
                 ' PortIsValid check.
                 Port_FlagAvailable(Me)
                 GC.Collect()
-                GC.WaitForFullGCComplete()
+                GC.WaitForPendingFinalizers()
                 DisposePort()
                 GC.Collect()
-                GC.WaitForFullGCComplete()
+                GC.WaitForPendingFinalizers()
                 Status = "Port is closed" & Status
                 UpdateInterface("CONNECT", Status, True, True)
 
