@@ -1061,7 +1061,6 @@ Public Class cExtendedGraph
     Public Function Data_Export(Optional ByVal ExportEverything As Boolean = False) As Boolean
         Try
             ' SAVE DATA TO FILE
-            Dim CurrentData As String
 
             Dim response = QuataNex.frmMessageBox.MessageBoxShow("DALDAREL Config - Data Export",
                 "Do you want to export only recorded data (Yes), all data (No) or cancel this operation (Cancel)?",
@@ -1070,6 +1069,8 @@ Public Class cExtendedGraph
                 response <> QuataNex.frmMessageBox.eResult.No) Then
                 Return False
             End If
+            ' No, like ExportEverything, exports every point; Yes only the recorded ones.
+            If response = QuataNex.frmMessageBox.eResult.No Then ExportEverything = True
             Dim sdfSaveForm As New SaveFileDialog
             sdfSaveForm.Filter = "(*. csv)|*.csv"
             response = sdfSaveForm.ShowDialog()
@@ -1077,11 +1078,11 @@ Public Class cExtendedGraph
             ' GATHER ALL TELEMETRY DATA
             Dim sortable_telemetry As List(Of cSortableDataPoint) = New List(Of cSortableDataPoint)
 
-            ' Only points stamped with Record = True are exported, across all six lists including
-            ' Status.
+            ' Points stamped with Record = True are exported, or every point when exporting
+            ' everything, across all six lists including Status.
             For series As eSeries = eSeries.Position To eSeries.Status
                 For Each point In Telemetry(series)
-                    If (point.Record) Then
+                    If (point.Record OrElse ExportEverything) Then
                         sortable_telemetry.Add(New cSortableDataPoint(point, series))
                     End If
                 Next
@@ -1100,10 +1101,13 @@ Public Class cExtendedGraph
             ' The file is written only when the save dialog's result compares equal to OK;
             ' otherwise False is returned and no file is created.
             If response = QuataNex.frmMessageBox.eResult.OK Then
-                CurrentData = ""
                 Dim csvLine(6) As String
                 Dim start_of_line_milliseconds_timestamp As Long = sortable_telemetry.First.TimestampReal
-                Dim submitting_valid_line As Boolean = False
+                Dim start_of_line_graph_timestamp As Long = sortable_telemetry.First.TimestampGraph
+                ' One row per group: the values of all points that share the row's real timestamp.
+                Dim AppendLine = Sub() csvData.Append(String.Format("{1}, {2}, {3}, {4}, {5}, {6}, {7}, {8}{0}", vbCrLf,
+                                                 start_of_line_milliseconds_timestamp, start_of_line_graph_timestamp,
+                                                 csvLine(0), csvLine(1), csvLine(2), csvLine(3), csvLine(4), csvLine(5)))
 
                 ' CREATING CSV HEADER
                 If (GraphOptions.TempCF = sOptionsGraph.eTempCF.Celsius) Then
@@ -1122,27 +1126,19 @@ Public Class cExtendedGraph
                 SyncLock SyncLock_Telemetry
                     For Each point In sortable_telemetry
 
-                        ' START NEW LINE
-                        If (submitting_valid_line) Then
-                            submitting_valid_line = False
+                        ' START NEW LINE: a new real timestamp closes the previous group's row
+                        If (point.TimestampReal <> start_of_line_milliseconds_timestamp) Then
+                            AppendLine()
+                            csvLine = {"", "", "", "", "", "", ""}
                             start_of_line_milliseconds_timestamp = point.TimestampReal
+                            start_of_line_graph_timestamp = point.TimestampGraph
                         End If
 
                         ' ADD NEW DATA TO CURRENT LINE
-                        If (point.TimestampReal = start_of_line_milliseconds_timestamp) Then
-                            csvLine(point.Series) = point.Value.ToString()
-                        Else
-                            CurrentData = String.Format("{1}, {2}, {3}, {4}, {5}, {6}, {7}, {8}{0}", vbCrLf,
-                                                 point.TimestampReal, point.TimestampGraph,
-                                                 csvLine(0), csvLine(1), csvLine(2), csvLine(3), csvLine(4), csvLine(5))
-                            csvData.Append(CurrentData)
-
-                            submitting_valid_line = True
-
-                            csvLine = {"", "", "", "", "", "", ""}
-                            csvLine(point.Series) = point.Value.ToString()
-                        End If
+                        csvLine(point.Series) = point.Value.ToString()
                     Next
+                    ' The last group's row
+                    AppendLine()
                 End SyncLock
 
                 GoTo SubmitCsvData ' WRITE OUTPUT

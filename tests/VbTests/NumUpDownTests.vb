@@ -110,30 +110,12 @@ End Class
 
 Public Class MessageBoxTests
 
-    Private Shared Function Find(Of T As Control)(Parent As Control) As IEnumerable(Of T)
-        Return Parent.Controls.OfType(Of T)().Concat(Parent.Controls.Cast(Of Control)().SelectMany(Function(c) Find(Of T)(c)))
-    End Function
-
-    ''' <summary>Shows the box and lets Act answer it once it is on screen.</summary>
     Private Shared Function Answer(Buttons As frmMessageBox.eButtons, Act As Action(Of Form)) As frmMessageBox.eResult
-        Dim Poll As New Timer With {.Interval = 20}
-        AddHandler Poll.Tick, Sub()
-                                  Dim Shown = Application.OpenForms.OfType(Of frmMessageBox)().FirstOrDefault()
-                                  If Shown IsNot Nothing AndAlso Shown.Visible Then
-                                      Poll.Stop()
-                                      Act(Shown)
-                                  End If
-                              End Sub
-        Poll.Start()
-        Return frmMessageBox.MessageBoxShow("Title", "Message", Buttons)
+        Using AnswerWhenShown("Title", Act)
+            Return frmMessageBox.MessageBoxShow("Title", "Message", Buttons)
+        End Using
     End Function
 
-    Private Shared Function ClickOn(Text As String) As Action(Of Form)
-        Return Sub(f)
-                   Dim Box = Find(Of cControlBox)(f).First(Function(b) b.DisplayText() = Text)
-                   Click(Box.Controls.OfType(Of cExtendedPanel)().First().Controls.OfType(Of Label)().First())
-               End Sub
-    End Function
     Private Shared Function KeyUp(KeyCode As Keys) As Action(Of Form)
         Return Sub(f) Raise(f, "OnKeyUp", New KeyEventArgs(KeyCode))
     End Function

@@ -47,6 +47,35 @@ Public Module Ui
         Return True
     End Function
 
+    ''' <summary>
+    ''' Polls for a shown window titled Title and lets Act answer it once; the caller disposes the
+    ''' returned timer, which also stops a poll whose window never came.
+    ''' </summary>
+    Public Function AnswerWhenShown(Title As String, Act As Action(Of Form)) As Timer
+        Dim Poll As New Timer With {.Interval = 20}
+        AddHandler Poll.Tick, Sub()
+                                  Dim Shown = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Visible AndAlso f.Text = Title)
+                                  If Shown IsNot Nothing Then
+                                      Poll.Stop()
+                                      Act(Shown)
+                                  End If
+                              End Sub
+        Poll.Start()
+        Return Poll
+    End Function
+
+    Public Function Find(Of T As Control)(Parent As Control) As IEnumerable(Of T)
+        Return Parent.Controls.OfType(Of T)().Concat(Parent.Controls.Cast(Of Control)().SelectMany(Function(c) Find(Of T)(c)))
+    End Function
+
+    ''' <summary>Clicks the cControlBox button showing Text inside a window.</summary>
+    Public Function ClickOn(Text As String) As Action(Of Form)
+        Return Sub(f)
+                   Dim Box = Find(Of QuataNex.cControlBox)(f).First(Function(b) b.DisplayText() = Text)
+                   Click(Box.Controls.OfType(Of QuataNex.cExtendedPanel)().First().Controls.OfType(Of Label)().First())
+               End Sub
+    End Function
+
     Public Function GetField(Target As Object, Name As String) As Object
         Dim T As Type = Target.GetType()
         Do While T IsNot Nothing
