@@ -430,7 +430,8 @@ Public Class cServoList
     Private Sub tsmiServos_RemoveAll_Click(ByVal sender As Object, ByVal e As EventArgs)
         If lsvServos.Items.Count > 0 Then
             Dim ServoID As Integer
-            For Each Item As ListViewItem In lsvServos.Items
+            ' Each removal rebuilds the list view, so the loop walks a copy of its items.
+            For Each Item As ListViewItem In lsvServos.Items.Cast(Of ListViewItem)().ToArray()
                 Try
                     ServoID = DirectCast(Item.Tag, cServo).Id
                     Servo_Remove(ServoID)
