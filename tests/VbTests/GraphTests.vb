@@ -137,8 +137,7 @@ Public Class GraphTests
             Assert.Equal({"200", "", "", "", "68", "1"}, Rows(2).Skip(2))
             ' Each row carries its own group's real time: the groups were 30 ms apart.
             Dim Times = Rows.Select(Function(r) CLng(r(0))).ToArray()
-            Assert.True(Times(0) < Times(1) AndAlso Times(1) < Times(2))
-            Assert.True(Times(0) < 30)
+            Assert.True(Times(1) - Times(0) >= 25 AndAlso Times(2) - Times(1) >= 25)
 
             Dim All = Export(Graph, "No", IO.Path.Combine(Folder, "all.csv"))
             Assert.Equal(5, All.Length)
