@@ -137,7 +137,7 @@ Public Class cCaretDisplay
             AngleRadians = Math.Atan2(EndPos.Y - CenterPos.Y, EndPos.X - CenterPos.X)
             If AngleRadians >= 0 AndAlso AngleRadians < Math.PI / 2 Then
                 AngleCorrected = AngleRadians + Math.PI / 2
-            ElseIf AngleRadians >= Math.PI / 2 AndAlso AngleRadians < Math.PI Then
+            ElseIf AngleRadians >= Math.PI / 2 AndAlso AngleRadians <= Math.PI Then
                 AngleCorrected = -(Math.PI - AngleRadians + Math.PI / 2)
             ElseIf AngleRadians < 0 AndAlso AngleRadians >= -Math.PI / 2 Then
                 AngleCorrected = AngleRadians + Math.PI / 2
@@ -258,7 +258,7 @@ Public Class cCaretDisplay
                 _Selection_CaretPos_End = e.Location
                 RaiseEvent eCaretSelection_Start(caret, New EventArgs())
                 Me.Invalidate(True)
-            Case MouseButtons.Right
+            Case MouseButtons.Right, MouseButtons.Left Or MouseButtons.Right
                 If Selection_Caret Is Nothing Then Exit Sub
                 caret = _Selection_Caret
                 ' Cleared before the event, as on mouse up. The start and end points keep their
@@ -334,7 +334,7 @@ Public Class cCaretDisplay
             'Move the top corner to the center
             gr.TranslateTransform(0 - ProtractorLabels_Diameter_Half, 0 - ProtractorLabels_Diameter_Half)
             'Draw the protractor labels
-            gr.DrawImageUnscaled(ImageProtractorLabels, 0, 0, ImageProtractorLabels.Width, ImageProtractorRPM.Height)
+            gr.DrawImageUnscaled(ImageProtractorLabels, 0, 0, ImageProtractorLabels.Width, ImageProtractorLabels.Height)
             'End movement of top corner; Move back so that the new origin of our drawing base is the center
             gr.TranslateTransform(ProtractorLabels_Diameter_Half, ProtractorLabels_Diameter_Half)
             'Draw Caret Rings

@@ -62,6 +62,12 @@ Public Class CaretDisplayTests
             Mouse(Dial, "OnMouseDown", MouseButtons.Right, 200, 350)
             Mouse(Dial, "OnMouseUp", MouseButtons.Left, 200, 350)
             Assert.Equal({"start A", "end True"}, Log)
+            ' Mono hands a right press during a left drag over as Left Or Right; it cancels too.
+            Log.Clear()
+            Mouse(Dial, "OnMouseDown", MouseButtons.Left, 350, 200)
+            Mouse(Dial, "OnMouseDown", MouseButtons.Left Or MouseButtons.Right, 200, 350)
+            Mouse(Dial, "OnMouseUp", MouseButtons.Left, 200, 350)
+            Assert.Equal({"start A", "end True"}, Log)
             Dim Telemetry = Dial.AddCaret("R", "T", cCaret.eCaretType.Telemetry, cCaret.eCaretStyle.Shield, Color.Blue, 1800)
             Assert.Equal(900, Telemetry.Ring.GetCaret("A").Value)
 
@@ -110,6 +116,7 @@ Public Class CaretDisplayTests
         Assert.Equal(135.0, cCaretDisplay.GetAngleFromClicks(New Point(300, 300), Center), 6)
         Assert.Equal(-180.0, cCaretDisplay.GetAngleFromClicks(New Point(200, 300), Center), 6)
         Assert.Equal(-45.0, cCaretDisplay.GetAngleFromClicks(New Point(100, 100), Center), 6)
+        Assert.Equal(-90.0, cCaretDisplay.GetAngleFromClicks(New Point(100, 200), Center), 6)
     End Sub
 
 End Class
