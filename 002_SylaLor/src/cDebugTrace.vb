@@ -40,20 +40,28 @@ Public Class cDebugTrace
     ''' </summary>
     <Conditional("DEBUG")>
     Public Shared Sub WriteLine(Text As String, Optional Header As Boolean = True, Optional Pre As Boolean = False, Optional Post As Boolean = False)
-        Dim Output As IO.TextWriter = Console.Out
-        If LogType = eLogType.File Then Output = New IO.StreamWriter(_FilePath, True)
-        Try
-            If Pre Then Output.WriteLine("")
-            If Header Then
-                ' HH gives a 24-hour clock, and the stamp uses local time rather than UTC.
-                Output.WriteLine(String.Format("{0} :: {1}", DateTime.Now.ToString("yyyy-MM-dd @ HH:mm:ss"), Text))
-            Else
-                Output.WriteLine(Text)
-            End If
-            If Post Then Output.WriteLine("")
-        Finally
-            If LogType = eLogType.File Then Output.Dispose()
-        End Try
+        Select Case LogType
+
+            Case eLogType.Console
+                If Pre Then Console.WriteLine("")
+                If Header Then
+                    ' HH gives a 24-hour clock, and the stamp uses local time rather than UTC.
+                    Console.WriteLine(String.Format("{0} :: {1}", DateTime.Now.ToString("yyyy-MM-dd @ HH:mm:ss"), Text))
+                Else
+                    Console.WriteLine(Text)
+                End If
+                If Post Then Console.WriteLine("")
+
+            Case eLogType.File
+                ' The same lines as on the console, appended in one write.
+                Dim Lines As String = If(Header, String.Format("{0} :: {1}", DateTime.Now.ToString("yyyy-MM-dd @ HH:mm:ss"), Text), Text) & Environment.NewLine
+                If Pre Then Lines = Environment.NewLine & Lines
+                If Post Then Lines &= Environment.NewLine
+                IO.File.AppendAllText(_FilePath, Lines)
+
+            Case Else
+
+        End Select
 
     End Sub
 

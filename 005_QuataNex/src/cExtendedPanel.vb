@@ -1001,7 +1001,7 @@ Public Class cExtendedPanel
     End Sub
 
     Private Sub cExtendedPanel_MouseWheel(ByVal sender As Object, ByVal e As MouseEventArgs)
-        RaiseEvent eExtendedPanel_Scroll(Me, e.Delta)
+        If Not ContainsFocus Then RaiseEvent eExtendedPanel_Scroll(Me, e.Delta)
     End Sub
     '============================================================================================================================'
     '============================================================================================================================'

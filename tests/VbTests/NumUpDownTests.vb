@@ -68,8 +68,16 @@ Public Class NumUpDownTests
             Key(Box, Keys.PageDown Or Keys.Shift)
             Assert.Equal(-100, Box.CurrentValueINT())
 
+            ' Mono hands one notch to the focused text box and to the panel as well: it steps once.
+            Assert.True(Text(Box).Focused)
+            Raise(Text(Box), "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 5, 5, 240))
             Raise(Inner(Box), "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 5, 5, 240))
             Assert.Equal(-80, Box.CurrentValueINT())
+            Dim Other As New TextBox
+            Box.FindForm().Controls.Add(Other)
+            Assert.True(Other.Focus())
+            Raise(Inner(Box), "OnMouseWheel", New MouseEventArgs(MouseButtons.None, 0, 5, 5, 120))
+            Assert.Equal(-79, Box.CurrentValueINT())
         End Using
     End Sub
 
