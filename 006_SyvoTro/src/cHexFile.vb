@@ -65,9 +65,9 @@ Public Class cHexFile
         Dim RecordLines As LinkedList(Of String) = Nothing
         Try
             ' LF and CRLF are both turned into single CR before splitting. For example, "A" CR LF
-            ' "B" becomes "A" CR CR "B", then "A" CR "B", giving two lines. A trailing line break
-            ' leaves an empty last entry, which fails parsing and sets FoundInvalidRecords.
-            RecordLines = New LinkedList(Of String)(Blob.Replace(vbLf, vbCr).Replace(vbCr & vbCr, vbCr).Split(vbCr))
+            ' "B" becomes "A" CR CR "B", then "A" CR "B", giving two lines. Empty entries, such as
+            ' the one after a trailing line break, are not taken as records.
+            RecordLines = New LinkedList(Of String)(Blob.Replace(vbLf, vbCr).Replace(vbCr & vbCr, vbCr).Split({vbCr}, StringSplitOptions.RemoveEmptyEntries))
         Catch ex As Exception
             Return Nothing
         End Try

@@ -13,15 +13,18 @@ Public Class HexFileTests
 
     <Fact>
     Public Sub ExtendedLinearAddressSplitsDataIntoTwoBlocks()
-        Dim Hex As New cHexFile(TwoSegmentHex)
+        ' A trailing line break, CRLF or LF, adds no record.
+        For Each Blob In {TwoSegmentHex, TwoSegmentHex & vbCrLf, TwoSegmentHex.Replace(vbCrLf, vbLf) & vbLf}
+            Dim Hex As New cHexFile(Blob)
 
-        Assert.False(Hex.FoundInvalidRecords)
-        Assert.Equal(6, Hex.Records.Count)
-        Assert.Equal(2, Hex.MemoryBlocks.Count)
-        Assert.Equal(&H10000, Hex.LowestAddress)
-        Assert.Equal(&H30101, Hex.HighestAddress)
-        ' 0x10000-0x10013 in the first block, 0x30100-0x30101 in the second.
-        Assert.Equal(20 + 2, Hex.GetTotalBlockSize())
+            Assert.False(Hex.FoundInvalidRecords)
+            Assert.Equal(6, Hex.Records.Count)
+            Assert.Equal(2, Hex.MemoryBlocks.Count)
+            Assert.Equal(&H10000, Hex.LowestAddress)
+            Assert.Equal(&H30101, Hex.HighestAddress)
+            ' 0x10000-0x10013 in the first block, 0x30100-0x30101 in the second.
+            Assert.Equal(20 + 2, Hex.GetTotalBlockSize())
+        Next
     End Sub
 
     <Fact>
