@@ -776,12 +776,19 @@ Public Class cPort
     End Function
     ''' <summary>
     ''' If connected, the first toggle disconnects and the second reconnects. If the reconnect fails
-    ''' but the state still reads connected, a third toggle closes it.
+    ''' but the state still reads connected, a third toggle closes it. Between the toggles, messages
+    ''' are pumped while the reader is busy: it stays busy until its completion runs on the UI thread.
     ''' </summary>
     Public Function Reconnect() As Boolean
         If IsConnected Then
             btnConnect_Click(Nothing, Nothing)
         End If
+        Dim ThreadWaitCount As Integer = 0
+        Do While ThreadDataReception.IsBusy AndAlso ThreadWaitCount < PortSettings.ReadTimeout + CST_MAX_WAIT_COUNT
+            Application.DoEvents()
+            System.Threading.Thread.Sleep(1)
+            ThreadWaitCount = ThreadWaitCount + 1
+        Loop
         btnConnect_Click(Nothing, Nothing)
 
         If PortIsConnected() Then

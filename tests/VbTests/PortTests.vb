@@ -141,6 +141,29 @@ Public Class PortTests
     End Sub
 
     <Fact>
+    Public Sub ReconnectFromTheMessageLoopRestartsTheReader()
+        WithPort(cPort.ePortType.Standard_UART, True,
+            Sub(Port)
+                Dim Result As Boolean? = Nothing
+                Using Tick As New Timer With {.Interval = 1}
+                    AddHandler Tick.Tick, Sub()
+                                              Tick.Stop()
+                                              Result = Port.Reconnect()
+                                          End Sub
+                    Tick.Start()
+                    Assert.True(PumpUntil(Function() Result.HasValue))
+                End Using
+                Assert.True(Result)
+                Assert.True(Port.IsConnected)
+                Dim Lines As New Concurrent.ConcurrentQueue(Of String)
+                AddHandler Port.DataReceived, Sub(s, e) Lines.Enqueue(e.Data)
+                Port.WritePort("#1QID")
+                Assert.True(PumpUntil(Function() Lines.Count >= 1))
+                Assert.Equal("*1QID1", Lines.Single())
+            End Sub)
+    End Sub
+
+    <Fact>
     Public Sub BlockingReadsAndBufferClearing()
         WithPort(cPort.ePortType.Standard_UART, False,
             Sub(Port)
