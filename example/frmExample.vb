@@ -63,7 +63,7 @@ Public Class frmExample
         Dim panDial As New Panel With {.Location = New Point(280, 0), .Size = New Size(440, 440)}
         panDial.Controls.Add(Dial)
         Controls.Add(panDial)
-        Dial.AddRing("Servo", 340, 24, Color.SteelBlue, Pens.Black)
+        Dial.AddRing("Servo", 180, 24, Color.SteelBlue, Pens.Black)
         Dial.AddCaret("Servo", "Target", cCaret.eCaretType.Action, cCaret.eCaretStyle.Chevron, Color.Orange)
         Dial.AddCaret("Servo", "Position", cCaret.eCaretType.Telemetry, cCaret.eCaretStyle.RoundBullet, Color.LimeGreen)
         Dial.ShowDisplay()
@@ -97,11 +97,12 @@ Public Class frmExample
             Port.WritePort("#" & Servo.ID & Query)
         Next
         With Servo.Telemetry
+            ' The servo keeps whole degrees Celsius; the graph takes tenths, so 31 is handed over as 310.
             Dial.UpdateCaret("Position", CInt(.Position.Peek()))
             Graph.Data_AddTelemetryDataGroup(New LinkedList(Of Tuple(Of cExtendedGraph.eSeries, Integer))({
                 Tuple.Create(cExtendedGraph.eSeries.Position, CInt(.Position.Peek())), Tuple.Create(cExtendedGraph.eSeries.Speed, .Speed.Peek()),
                 Tuple.Create(cExtendedGraph.eSeries.Current, .Current.Peek()), Tuple.Create(cExtendedGraph.eSeries.Voltage, .Voltage.Peek()),
-                Tuple.Create(cExtendedGraph.eSeries.Temperature, .Temperature.Peek()), Tuple.Create(cExtendedGraph.eSeries.Status, .Status.Peek())}))
+                Tuple.Create(cExtendedGraph.eSeries.Temperature, .Temperature.Peek() * 10), Tuple.Create(cExtendedGraph.eSeries.Status, .Status.Peek())}))
         End With
     End Sub
 

@@ -831,22 +831,20 @@ Public Class cExtendedGraph
                         AxisUnits = 0
                     Else
                         AxisUnits = CInt(GraphOptions.Range) / 5.0
-                        If (AxisMax - CInt(GraphOptions.Range) < 0) Then
+                        If (AxisMax - CInt(GraphOptions.Range) < 0) OrElse (GraphElapsedTime_Sec < CInt(GraphOptions.Range)) Then
                             AxisMin = 0
                             AxisMax = CInt(GraphOptions.Range)
                         Else
                             AxisMin = AxisMax - CInt(GraphOptions.Range)
-                            If (GraphElapsedTime_Sec < CInt(GraphOptions.Range)) Then
-                                AxisMax = CInt(GraphOptions.Range)
-                            End If
                         End If
                     End If
 
-                    ' Slide the window once the newest point passes the right edge. The maximum is
-                    ' rounded up to a whole gridline. Example: Range 30 gives units 6; at 31.2 s
+                    ' Slide the window once the newest point lies outside it, past the right edge or,
+                    ' after a smaller range, before the left one. The maximum is rounded up to a
+                    ' whole gridline. Example: Range 30 gives units 6; at 31.2 s
                     ' the maximum goes to ceil(31.2) = 32, then to ceil(32/6)*6 = 36, and the
                     ' minimum to 6.
-                    If (GraphElapsedTime_Sec > AxisMax) Then
+                    If (GraphElapsedTime_Sec > AxisMax) OrElse (GraphElapsedTime_Sec < AxisMin) Then
                         AxisMax = Math.Ceiling(GraphElapsedTime_Sec)
 
                         ' Units of 0 means InfiniteZoom. The window grows from 0 and is padded so
@@ -947,20 +945,17 @@ Public Class cExtendedGraph
                             AxisUnits = 0
                         Else
                             AxisUnits = CInt(GraphOptions.Range) / 5.0
-                            If (AxisMax - CInt(GraphOptions.Range) < 0) Then
+                            If (AxisMax - CInt(GraphOptions.Range) < 0) OrElse (ptPointGraphElapsedTimeSec < CInt(GraphOptions.Range)) Then
                                 AxisMin = 0
                                 AxisMax = CInt(GraphOptions.Range)
                             Else
                                 AxisMin = AxisMax - CInt(GraphOptions.Range)
-                                If (ptPointGraphElapsedTimeSec < CInt(GraphOptions.Range)) Then
-                                    AxisMax = CInt(GraphOptions.Range)
-                                End If
                             End If
                         End If
 
                         ' Same window logic as Data_AddTelemetryGroup, driven by this point's
                         ' graph time. Example: Range 30 at 31.2 s gives a window of 6..36.
-                        If (ptPointGraphElapsedTimeSec > AxisMax) Then
+                        If (ptPointGraphElapsedTimeSec > AxisMax) OrElse (ptPointGraphElapsedTimeSec < AxisMin) Then
                             AxisMax = Math.Ceiling(ptPointGraphElapsedTimeSec)
 
                             If (AxisUnits = 0) Then

@@ -62,9 +62,18 @@ Public Class GraphTests
                 Assert.Equal({0.0, 30.0, 6.0}, {Axis.Minimum, Axis.Maximum, Axis.Interval})
             Next
 
-            Assert.True(Graph.Graph_ChangeRange(cExtendedGraph.sOptionsGraph.eGraphRange.InfiniteZoom))
+            ' After a smaller range the window is 0..10 below 10 s, and later points lie in a 10 s window.
+            Assert.True(Graph.Graph_ChangeRange(cExtendedGraph.sOptionsGraph.eGraphRange.Seconds10))
+            Graph.Data_AddTelemetryPoint(Series.Speed, 5)
+            Dim Window = Chart(Graph).ChartAreas(1).AxisX
+            Assert.Equal({0.0, 10.0, 2.0}, {Window.Minimum, Window.Maximum, Window.Interval})
             Graph.GraphState_SetPlay(True)
             Threading.Thread.Sleep(50)
+            Graph.Data_AddTelemetryDataGroup(Group(Tuple.Create(Series.Speed, 6)))
+            Assert.Equal(10.0, Window.Maximum - Window.Minimum)
+            Assert.InRange(Chart(Graph).Series(Series.Speed).Points.Last().XValue, Window.Minimum, Window.Maximum)
+
+            Assert.True(Graph.Graph_ChangeRange(cExtendedGraph.sOptionsGraph.eGraphRange.InfiniteZoom))
             Graph.Data_AddTelemetryDataGroup(Group(Tuple.Create(Series.Speed, 6)))
             Dim Zoom = Chart(Graph).ChartAreas(3).AxisX
             Assert.Equal(0.0, Zoom.Minimum)
