@@ -325,6 +325,8 @@ namespace SytaDor
         ICryptoTransform encryptor = algorithm.CreateEncryptor();
         var byteArray = Encoding.ASCII.GetBytes(DataIn);
         DataOut = encryptor.TransformFinalBlock(byteArray, 0, byteArray.Length);
+        encryptor.Dispose();
+        algorithm.Dispose();
         ret = true;
       }
       catch (Exception ex)
@@ -354,6 +356,8 @@ namespace SytaDor
         ICryptoTransform transform = algorithm.CreateDecryptor();
         var byteArray = transform.TransformFinalBlock(DataIn, 0, DataIn.Length);
         DataOut = Encoding.ASCII.GetString(byteArray);
+        transform.Dispose();
+        algorithm.Dispose();
         ret = true;
       }
       catch (Exception ex)
@@ -373,7 +377,8 @@ namespace SytaDor
 
       try
       {
-        ret = GetEncryptedBytes(DataIn, DateTime.Now.Day, DateTime.Now.Month, DateTime.Now.Year, ref DataOut);
+        DateTime Today = DateTime.Now;
+        ret = GetEncryptedBytes(DataIn, Today.Day, Today.Month, Today.Year, ref DataOut);
       }
       catch (Exception ex)
       {
