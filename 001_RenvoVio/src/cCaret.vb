@@ -411,7 +411,10 @@ Public Class cCaret
             ' centre.
             CaretMatrix.Translate(0, -Ring.RingHalfRadius)
             CaretRegion.Transform(CaretMatrix)
-            Return CaretRegion.IsVisible(Location)
+            Dim Hit As Boolean = CaretRegion.IsVisible(Location)
+            CaretRegion.Dispose()
+            CaretMatrix.Dispose()
+            Return Hit
         Catch ex As Exception
             Return False
         End Try

@@ -225,6 +225,7 @@ Public Class cCaretDisplay
                 LabelPosY = ProtractorLabels_Diameter_Half - PosYOffset + Math.Sin((Label.Item1 - 90.0) * Math.PI / 180.0) * (ProtractorDegrees_Diameter_Half + 16) + Label.Item4
                 .DrawString(Label.Item2, Labels_Font, Brushes.Black, LabelPosX, LabelPosY)
             Next
+            Labels_Font.Dispose()
             .Dispose()
         End With
     End Sub
@@ -387,6 +388,8 @@ Public Class cCaretDisplay
             Return Me.Invoke(New DELEGATE_Clear(AddressOf Clear))
         End If
         Try
+            ' A caret being dragged is let go first, as a right press does.
+            cCaretDisplay_MouseDown(Me, New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0))
             ' Invalidate only queues a repaint, and with Active False that paint draws nothing.
             ' Clearing the lists after it is therefore not visible.
             _Active = False
@@ -409,6 +412,8 @@ Public Class cCaretDisplay
             Return Me.Invoke(New DELEGATE_HideDisplay(AddressOf HideDisplay))
         End If
         Try
+            ' A caret being dragged is let go first, as a right press does.
+            cCaretDisplay_MouseDown(Me, New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0))
             _Active = False
             Me.Invalidate(True)
             Return True
@@ -423,6 +428,8 @@ Public Class cCaretDisplay
             Return Me.Invoke(New DELEGATE_Pause(AddressOf Pause))
         End If
         Try
+            ' A caret being dragged is let go first, as a right press does.
+            cCaretDisplay_MouseDown(Me, New MouseEventArgs(MouseButtons.Right, 1, 0, 0, 0))
             _Playing = False
             Me.Invalidate(True)
             Return True

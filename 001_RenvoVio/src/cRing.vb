@@ -87,10 +87,11 @@ Public Class cRing
 
     Public Function Draw(ByRef g As Graphics) As Boolean
         Try
-            ' Shifts back by half so the ring is centred on the current origin.
-            g.TranslateTransform(-RingHalfRadius, -RingHalfRadius)
+            ' Shifts back by half plus the one-pixel margin so the ring is centred on the current
+            ' origin.
+            g.TranslateTransform(-RingHalfRadius - 1, -RingHalfRadius - 1)
             g.DrawImage(RingDrawing, RingDestRect, 0, 0, RingDrawing.Size.Width, RingDrawing.Size.Height, GraphicsUnit.Pixel, RingAttribs)
-            g.TranslateTransform(RingHalfRadius, RingHalfRadius)
+            g.TranslateTransform(RingHalfRadius + 1, RingHalfRadius + 1)
             Return True
         Catch ex As Exception
             Return False
