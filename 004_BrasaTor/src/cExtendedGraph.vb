@@ -1036,13 +1036,17 @@ Public Class cExtendedGraph
             Return CBool(Me.Invoke(New DELEGATE_Data_Clear_Series(AddressOf Data_Clear), {Series}))
         End If
 
-        ' Accepts 0-5. This clears the stored list and the graph series with the same index.
+        ' Accepts 0-5. This clears the stored list and, for the plotted 0-4, the graph series with
+        ' the same index and its axis mirror. Status has no graph series.
         If Series < 0 Or Series > 5 Then Return False
 
         Try
             SyncLock SyncLock_Telemetry
                 Telemetry(Series).Clear()
-                TGraph.Series(Series).Points.Clear()
+                If Series <> eSeries.Status Then
+                    TGraph.Series(Series).Points.Clear()
+                    TGraph.Series(Series + 5).Points.Clear()
+                End If
 
                 TGraph.Refresh()
             End SyncLock

@@ -98,8 +98,12 @@ Public Class GraphTests
             Next
 
             Graph.Data_AddTelemetryDataGroup(Group(Tuple.Create(Series.Position, 1), Tuple.Create(Series.Speed, 2)))
+            ' Status has no chart series: clearing it leaves Position's axis mirror (series 5) alone.
+            Assert.True(Graph.Data_Clear(Series.Status))
+            Assert.Equal(3, Chart(Graph).Series(Series.Position + 5).Points.Count)
             Assert.True(Graph.Data_Clear(Series.Position))
             Assert.Equal(0, Chart(Graph).Series(Series.Position).Points.Count)
+            Assert.Equal(0, Chart(Graph).Series(Series.Position + 5).Points.Count)
             Assert.Equal(1, Chart(Graph).Series(Series.Speed).Points.Count)
             Assert.True(Graph.Data_Clear())
             Assert.Equal(0, Chart(Graph).Series(Series.Speed).Points.Count)
