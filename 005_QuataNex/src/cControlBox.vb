@@ -750,7 +750,8 @@ Public Class cControlBox
         ElseIf IsCheckbox(Me) Then
             Return CInt(DirectCast(MainControl, cExtendedCheckbox).CurrentValue)
         Else
-            Return "N/A"
+            ' Boxes with no value, such as buttons, give the same Integer.MinValue marker.
+            Return Integer.MinValue
         End If
     End Function
     Public Function CurrentValueData() As Object

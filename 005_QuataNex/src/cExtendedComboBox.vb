@@ -72,7 +72,7 @@ Public Class cExtendedComboBox
             If InternalValueType = eInternalValueType.TypeInteger Then
                 Return String.Format("Val :: {0}; {1};", ValueDisplay, ValueInternal)
             ElseIf InternalValueType = eInternalValueType.TypeObject Then
-                Return String.Format("Val :: {0}; {1};", ValueDisplay, ValueData.GetType)
+                Return String.Format("Val :: {0}; {1};", ValueDisplay, ValueData?.GetType)
             End If
 
             Return String.Format("Val :: {0};", ValueDisplay)
@@ -235,7 +235,7 @@ Public Class cExtendedComboBox
 #Region "Context Menu Events"
 
     Private Sub cmnuList_ItemClicked(sender As Object, e As ToolStripItemClickedEventArgs) Handles cmnuList.ItemClicked
-        If Not Equals(e.ClickedItem.Text, CurrentValue) Then
+        If Not Equals(e.ClickedItem.Text, CurrentValue.ValueDisplay) Then
             ' The Tag holds the row stored when the menu was built, so the whole row comes back,
             ' not just its text.
             _CurrentValue = DirectCast(e.ClickedItem.Tag, sDataRow)

@@ -267,7 +267,8 @@ Public Class cExtendedNumUpDown
             Me.txtValueDisplay.Text = Me.CurrentValue.ToString
             If SelectAll = True Then GiveLocalFocus()
 
-            RaiseEvent eExNumUpDown_ValueChange(Me, New ExNumUpDownValueChangeEventArgs(mOldValue, Me.CurrentValue))
+            ' A value already at the bound it was clamped to has not changed, so nothing is raised.
+            If mOldValue <> Me.CurrentValue Then RaiseEvent eExNumUpDown_ValueChange(Me, New ExNumUpDownValueChangeEventArgs(mOldValue, Me.CurrentValue))
         End If
     End Sub
 

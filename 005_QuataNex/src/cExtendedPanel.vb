@@ -230,6 +230,9 @@ Public Class cExtendedPanel
             Dim g As Graphics = Graphics.FromImage(NewBitmap)
             Dim r As Rectangle = Rectangle.Round(NewBitmap.GetBounds(GraphicsUnit.Pixel))
             g.DrawImage(SourceBitmap, r, 0, 0, NewBitmap.Width, NewBitmap.Height, GraphicsUnit.Pixel, ia)
+            g.Dispose()
+            ia.Dispose()
+            SourceBitmap.Dispose()
             Return NewBitmap
         Else
             Console.WriteLine(String.Format("ERR :: Unable to process image, array counts are different ({0} <> {1}){2}Returning source image instead.", OldColor.Count.ToString, NewColor.Count.ToString, vbNewLine))
@@ -246,6 +249,7 @@ Public Class cExtendedPanel
         Dim NewImage As New Bitmap(FinalSize.Width, FinalSize.Height, PixelFormat.Format32bppPArgb)
         Dim ThisG As Graphics = Graphics.FromImage(NewImage)
         ThisG.DrawImage(SourceImage, 0, 0, FinalSize.Width, FinalSize.Height)
+        ThisG.Dispose()
         Return NewImage
     End Function
     ''' <summary>
@@ -400,6 +404,11 @@ Public Class cExtendedPanel
                             GraphicsUnit.Pixel)
             End If
 
+            For Each Temporary As IDisposable In {g, gHalfToRepeatLeftRight, gHalfToRepeatRightLeft, gHalfToRepeatUpDown, gHalfToRepeatDownUp, gMiddleImage,
+                                                 HalfToRepeatLeftRightBrush, HalfToRepeatRightLeftBrush, HalfToRepeatUpDownBrush, HalfToRepeatDownUpBrush, MiddleImageBrush,
+                                                 HalfToRepeatLeftRight, HalfToRepeatRightLeft, HalfToRepeatUpDown, HalfToRepeatDownUp, MiddleImage}
+                Temporary.Dispose()
+            Next
             Return DestImage
         Catch ex As Exception
             Console.WriteLine("ERR :: Could not stretch image properly :: " & ex.Message)
@@ -690,11 +699,11 @@ Public Class cExtendedPanel
                     Next
                 End If
                 'CORRECTS COLOR AFTER RESIZING (IF NECESSARY)'
-                DisplayImages(iImageGroupAlt, ImageType.AtRest) = FixImageFormat(ReplaceColor(DisplayImages(iImageGroupAlt, ImageType.AtRest), CST_CurrentStandardNeverChange, CST_CurrentStandard(iImageGroupAlt), Nothing))
-                DisplayImages(iImageGroupAlt, ImageType.Highlighted) = FixImageFormat(ReplaceColor(DisplayImages(iImageGroupAlt, ImageType.Highlighted), CST_CurrentStandardNeverChange, CST_CurrentStandard(iImageGroupAlt), Nothing))
-                DisplayImages(iImageGroupAlt, ImageType.Disabled) = FixImageFormat(ReplaceColor(DisplayImages(iImageGroupAlt, ImageType.Disabled), CST_CurrentStandardNeverChange, CST_CurrentStandard(iImageGroupAlt), Nothing))
+                DisplayImages(iImageGroupAlt, ImageType.AtRest) = FixImageFormat(ReplaceColor(DisplayImages(iImageGroupAlt, ImageType.AtRest), CST_CurrentStandardNeverChange, CST_CurrentStandard(iImageGroupAlt), Color.FromArgb(254, 0, 254)))
+                DisplayImages(iImageGroupAlt, ImageType.Highlighted) = FixImageFormat(ReplaceColor(DisplayImages(iImageGroupAlt, ImageType.Highlighted), CST_CurrentStandardNeverChange, CST_CurrentStandard(iImageGroupAlt), Color.FromArgb(254, 0, 254)))
+                DisplayImages(iImageGroupAlt, ImageType.Disabled) = FixImageFormat(ReplaceColor(DisplayImages(iImageGroupAlt, ImageType.Disabled), CST_CurrentStandardNeverChange, CST_CurrentStandard(iImageGroupAlt), Color.FromArgb(254, 0, 254)))
                 For Each iImageRegionPair As cImageRegionPair In DisplayImageRegionPressedDownPairs(iImageGroupAlt)
-                    Dim NewImage As Image = FixImageFormat(ReplaceColor(iImageRegionPair.Image, CST_CurrentStandardNeverChange, CST_CurrentStandard(iImageGroupAlt), Nothing))
+                    Dim NewImage As Image = FixImageFormat(ReplaceColor(iImageRegionPair.Image, CST_CurrentStandardNeverChange, CST_CurrentStandard(iImageGroupAlt), Color.FromArgb(254, 0, 254)))
                     iImageRegionPair.UpdateImage(NewImage)
                 Next
                 DisplayImages(iImageGroupAlt, ImageType.PressedDown) = DisplayImageRegionPressedDownPairs(iImageGroupAlt).First.Value.Image
@@ -716,7 +725,7 @@ Public Class cExtendedPanel
                         ' Recoloured from the caller's pairs, already resized above, with the
                         ' Standard colours of row 3. These are not passed through FixImageFormat.
                         Dim NewImage As Image = _
-                            ReplaceColor(DisplayImageRegionPressedDownPairs(iImageGroupAlt).Last.Value.Image, CST_CurrentStandardNeverChange, CST_CurrentStandard(iImageGroupAlt), Nothing)
+                            ReplaceColor(DisplayImageRegionPressedDownPairs(iImageGroupAlt).Last.Value.Image, CST_CurrentStandardNeverChange, CST_CurrentStandard(iImageGroupAlt), Color.FromArgb(254, 0, 254))
                         .UpdateImage(NewImage)
                     End With
                 Next

@@ -200,10 +200,11 @@ Public Class frmMessageBox
     End Sub
 
     ''' <summary>
-    ''' KeyPreview lets the form see keys before the buttons do. The handlers are called with
-    ''' Nothing, so they must not use sender or e.
+    ''' KeyPreview lets the form see keys before the buttons do. Keys answer when pressed, so the
+    ''' release of a key that was pressed in the calling form answers nothing. The handlers are
+    ''' called with Nothing, so they must not use sender or e.
     ''' </summary>
-    Private Sub frmMessageBox_KeyUp(sender As Object, e As KeyEventArgs) Handles Me.KeyUp
+    Private Sub frmMessageBox_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         Select Case Buttons
             Case eButtons.OK
                 ' Active: RETURN, ESC

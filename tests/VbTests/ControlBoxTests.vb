@@ -37,6 +37,8 @@ Public Class ControlBoxTests
 
                 Box.UpdateText("Stop")
                 Assert.Equal("Stop", Box.DisplayText())
+                ' A button has no value: the Integer reading is the no-value marker.
+                Assert.Equal(Integer.MinValue, Box.CurrentValueINT())
             Next
             Labelled.UpdateOptionalLabel("Pump")
             Assert.Equal("Pump", Labelled.OptionalLabelText)

@@ -124,23 +124,32 @@ Public Class MessageBoxTests
         End Using
     End Function
 
-    Private Shared Function KeyUp(KeyCode As Keys) As Action(Of Form)
-        Return Sub(f) Raise(f, "OnKeyUp", New KeyEventArgs(KeyCode))
+    ''' <summary>Presses KeyCode in the box; a box the key did not answer is closed unanswered.</summary>
+    Private Shared Function KeyDown(KeyCode As Keys) As Action(Of Form)
+        Return Sub(f)
+                   Raise(f, "OnKeyDown", New KeyEventArgs(KeyCode))
+                   If f.Visible Then f.Close()
+               End Sub
     End Function
 
     <Fact>
     Public Sub EachLayoutAnswersItsButtonsAndKeys()
         Dim Cases = {
             Tuple.Create(frmMessageBox.eButtons.OK, ClickOn("OK"), frmMessageBox.eResult.OK),
-            Tuple.Create(frmMessageBox.eButtons.OK, KeyUp(Keys.Escape), frmMessageBox.eResult.OK),
+            Tuple.Create(frmMessageBox.eButtons.OK, KeyDown(Keys.Escape), frmMessageBox.eResult.OK),
             Tuple.Create(frmMessageBox.eButtons.CancelOK, ClickOn("Cancel"), frmMessageBox.eResult.Cancel),
-            Tuple.Create(frmMessageBox.eButtons.CancelOK, KeyUp(Keys.Enter), frmMessageBox.eResult.OK),
+            Tuple.Create(frmMessageBox.eButtons.CancelOK, KeyDown(Keys.Enter), frmMessageBox.eResult.OK),
             Tuple.Create(frmMessageBox.eButtons.NoYes, ClickOn("No"), frmMessageBox.eResult.No),
-            Tuple.Create(frmMessageBox.eButtons.NoYes, KeyUp(Keys.Y), frmMessageBox.eResult.Yes),
+            Tuple.Create(frmMessageBox.eButtons.NoYes, KeyDown(Keys.Y), frmMessageBox.eResult.Yes),
             Tuple.Create(frmMessageBox.eButtons.CancelNoYes, ClickOn("Yes"), frmMessageBox.eResult.Yes),
-            Tuple.Create(frmMessageBox.eButtons.CancelNoYes, KeyUp(Keys.N), frmMessageBox.eResult.No),
-            Tuple.Create(frmMessageBox.eButtons.CancelNoYes, KeyUp(Keys.Escape), frmMessageBox.eResult.Cancel),
-            Tuple.Create(frmMessageBox.eButtons.CancelNoYes, CType(Sub(f As Form) f.Close(), Action(Of Form)), frmMessageBox.eResult.DialogClosed)}
+            Tuple.Create(frmMessageBox.eButtons.CancelNoYes, KeyDown(Keys.N), frmMessageBox.eResult.No),
+            Tuple.Create(frmMessageBox.eButtons.CancelNoYes, KeyDown(Keys.Escape), frmMessageBox.eResult.Cancel),
+            Tuple.Create(frmMessageBox.eButtons.CancelNoYes, CType(Sub(f As Form) f.Close(), Action(Of Form)), frmMessageBox.eResult.DialogClosed),
+            Tuple.Create(frmMessageBox.eButtons.CancelNoYes, CType(Sub(f As Form)
+                                                                       ' The release of the Enter that opened the box answers nothing.
+                                                                       Raise(f, "OnKeyUp", New KeyEventArgs(Keys.Enter))
+                                                                       f.Close()
+                                                                   End Sub, Action(Of Form)), frmMessageBox.eResult.DialogClosed)}
         For Each c In Cases
             Assert.Equal(c.Item3, Answer(c.Item1, c.Item2))
         Next
