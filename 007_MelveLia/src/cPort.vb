@@ -576,10 +576,9 @@ Public Class cPort
 
                 Dim ThreadWaitCount As Integer = 0
                 ' The worker is asked to stop through a flag, not through cancellation. This loop
-                ' sleeps 1 ms at most CST_MAX_WAIT_COUNT times, so it gives up after about 10
-                ' sleeps. A worker blocked in a read with a longer ReadTimeout will not have
-                ' finished by then.
-                Do While Not ThreadDataReception_ClosingCompleted AndAlso ThreadWaitCount < CST_MAX_WAIT_COUNT
+                ' sleeps 1 ms at most ReadTimeout + CST_MAX_WAIT_COUNT times, long enough for a
+                ' worker blocked in a read to time out and finish its pass.
+                Do While Not ThreadDataReception_ClosingCompleted AndAlso ThreadWaitCount < PortSettings.ReadTimeout + CST_MAX_WAIT_COUNT
                     System.Threading.Thread.Sleep(1)
                     ThreadWaitCount = ThreadWaitCount + 1
                 Loop
@@ -587,7 +586,7 @@ Public Class cPort
                 ' Reaching the cap means the worker did not confirm it had stopped. It is only
                 ' logged and the component disposed. DisposePort still takes SyncLock_Port, so it
                 ' waits for any read the worker is holding that lock for.
-                If ThreadWaitCount >= CST_MAX_WAIT_COUNT Then
+                If ThreadWaitCount >= PortSettings.ReadTimeout + CST_MAX_WAIT_COUNT Then
                     Try
                         ThreadDataReception.Dispose()
                     Catch ex As Exception
@@ -680,6 +679,7 @@ Public Class cPort
                         Catch ex As Exception
                             UpdateInterface("CONNECT", "Connection failed" & vbNewLine & PortResult.Item2, True, True)
                             Port_FlagAvailable(Me)
+                            DisposePort()
                             _IsConnected = False
                             RaiseEvent Disconnected(Me, EventArgs.Empty)
                             Exit Sub
@@ -733,12 +733,12 @@ Public Class cPort
                     ThreadDataReception_RequestClosing = True
 
                     Dim ThreadWaitCount As Integer = 0
-                    Do While Not ThreadDataReception_ClosingCompleted AndAlso ThreadWaitCount < CST_MAX_WAIT_COUNT
+                    Do While Not ThreadDataReception_ClosingCompleted AndAlso ThreadWaitCount < PortSettings.ReadTimeout + CST_MAX_WAIT_COUNT
                         System.Threading.Thread.Sleep(1)
                         ThreadWaitCount = ThreadWaitCount + 1
                     Loop
 
-                    If ThreadWaitCount >= CST_MAX_WAIT_COUNT Then
+                    If ThreadWaitCount >= PortSettings.ReadTimeout + CST_MAX_WAIT_COUNT Then
                         Try
                             ThreadDataReception.Dispose()
                         Catch ex As Exception
@@ -931,10 +931,10 @@ Public Class cPort
                 ElseIf Not LiveUpdate AndAlso Not IsConnected Then
                     'Just update the baud rate without messing with the port... it's closed so whatevs
                     Try
-                        ' With no port object, the BaudRate assignment throws and False is
-                        ' returned. The stored baud has still been updated.
+                        ' With no port object, only the stored baud is updated; it is used at the
+                        ' next connect.
                         PortSettings.Baud = NewBaud
-                        COMPort.BaudRate = PortSettings.Baud
+                        If COMPort IsNot Nothing Then COMPort.BaudRate = PortSettings.Baud
                         Result = True
                     Catch ex As Exception
                         Console.WriteLine("ERR :: Live baud rate crash :: " & ex.Message)
@@ -1022,9 +1022,9 @@ Public Class cPort
         Return Result
     End Function
     Public Function WritePortSync(Data As String, Optional EndLine As Boolean = True) As Tuple(Of Boolean, String)
-        ' This locks the port object itself, which serializes callers of this method. The
-        ' background readers lock SyncLock_Port, not this object.
-        SyncLock COMPort
+        ' The background readers take the same lock on every pass, so none reads while the buffers
+        ' are cleared and the data is written.
+        SyncLock SyncLock_Port
             'Clear out all data in the current buffers
             ClearBuffers(True, True)
 
@@ -1152,7 +1152,7 @@ Public Class cPort
                         End If
                         ReadMODBUSbuffer.Clear()
                     Catch ex As Exception
-                        MsgBox(ex.Message)
+                        RaiseEvent Warning(Me, New DataReceivedEventArgs("ERR: [ThreadDataReception] :: " & ex.Message))
                     End Try
                 End If
             End SyncLock

@@ -40,9 +40,17 @@ Public Class PortTests
                 Assert.Equal("CONNECT", C.Connect.Text)
                 Assert.Equal({"Connected", "Disconnected"}, Events)
 
+                ' Until the old reader's completion is pumped it is busy: the connect fails and lets the port go.
+                C.Connect.PerformClick()
+                Assert.StartsWith("Status: Connection failed", C.Status.Text)
+                Assert.False(Port.IsConnected)
+                Assert.Null(cPort.GetCOMPortObject(Port))
+                Assert.True(PumpUntil(Function() Not DirectCast(GetField(Port, "_ThreadDataReception"), ComponentModel.BackgroundWorker).IsBusy))
+
                 C.OverrideBaud.Checked = True
                 C.Bauds.SelectedIndex = 0
                 C.Connect.PerformClick()
+                Assert.True(Port.IsConnected)
                 Assert.Equal(9600, cPort.GetCOMPortObject(Port).BaudRate)
                 Assert.True(Port.Disconnect())
                 cPort.Port_Remove(Port)
@@ -203,6 +211,33 @@ Public Class PortTests
     End Sub
 
     <Fact>
+    Public Sub ModbusReaderStopsBeforeDisconnectAndWarnsOfALostDevice()
+        Dim Sim As New Simulator(1)
+        Dim C As New StandardControls
+        Dim Port As New cPort(Simulator.Settings(Sim.Path), C.List, C.Connect, C.Status, mPortType:=cPort.ePortType.MODBUS_RTU)
+        Using Host(C.Controls())
+            ' The reader is inside its first read, which lasts a ReadTimeout; Disconnecting comes once it has finished.
+            Dim Finished As New List(Of Boolean)
+            AddHandler Port.Disconnecting, Sub(s, e) Finished.Add(GetField(Port, "ThreadDataReception_ClosingCompleted"))
+            C.Connect.PerformClick()
+            Assert.True(Port.Disconnect())
+            Assert.Equal({True}, Finished)
+
+            Assert.True(PumpUntil(Function() Not DirectCast(GetField(Port, "_ThreadDataReception"), ComponentModel.BackgroundWorker).IsBusy))
+            C.Connect.PerformClick()
+            Assert.True(Port.IsConnected)
+            Dim Warnings As New Concurrent.ConcurrentQueue(Of String)
+            AddHandler Port.Warning, Sub(s, e) Warnings.Enqueue(e.Data)
+            Sim.Dispose()
+            ' A port that stops working is reported as a warning, not in a box on the reader thread.
+            Assert.True(PumpUntil(Function() Warnings.Count > 0))
+            Assert.True(Port.Disconnect())
+            Assert.False(Port.IsConnected)
+            cPort.Port_Remove(Port)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub BlockingModbusRead()
         WithPort(cPort.ePortType.MODBUS_RTU, False,
             Sub(Port)
@@ -234,6 +269,7 @@ Public Class PortTests
                 Assert.False(Port.IsConnected)
                 Assert.Null(cPort.GetCOMPortObject(Port))
                 Assert.Equal({"Disconnecting", "Disconnected"}, Events)
+                Assert.False(Port.WritePortSync("#1QID").Item1)
             End Sub)
     End Sub
 
