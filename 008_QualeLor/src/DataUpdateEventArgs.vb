@@ -18,6 +18,15 @@ Public Class DataUpdateEventArgs
       _Identifier = mIdentifier
    End Sub
 
+   ''' <summary>
+   ''' Called by the field before each raise.
+   ''' </summary>
+   Friend Sub Update(mData As String, mStale As Boolean, mConsumption As Integer)
+      _Data = mData
+      _Stale = mStale
+      _Consumption = mConsumption
+   End Sub
+
    ReadOnly Property Identifier As String
       Get
          Return _Identifier

@@ -55,7 +55,7 @@ Public Class cDataField(Of t)
             Case GetType(Char).ToString
                 Result = cDataField(Of t2).IsEqual(Char.Parse(Value1.ToString), Char.Parse(Value2.ToString))
             Case GetType(String).ToString
-                Result = cDataField(Of t2).IsEqual(Value1.ToString, Value2.ToString)
+                Result = cDataField(Of t2).IsEqual(Convert.ToString(Value1), Convert.ToString(Value2))
             Case GetType(Boolean).ToString
                 Result = cDataField(Of t2).IsEqual(Boolean.Parse(Value1.ToString), Boolean.Parse(Value2.ToString))
             ' Any type not listed, including enums and classes, is never reported equal, even to
@@ -113,7 +113,8 @@ Public Class cDataField(Of t)
 
     Public ReadOnly Property Identifier As String
     ''' <summary>
-    ''' One args instance is built per field and passed to every DataUpdate raise.
+    ''' One args instance is built per field and passed to every DataUpdate raise, filled each
+    ''' time with the value just stored and the field's state.
     ''' </summary>
     Private DataUpdateStorage As DataUpdateEventArgs
     Public Event DataUpdate(ByVal sender As Object, ByVal e As DataUpdateEventArgs)
@@ -192,6 +193,7 @@ Public Class cDataField(Of t)
             _Valid = True
             ' If a handler throws, the new value stays stored and Valid stays True. Only the stale
             ' and count reset below is skipped.
+            DataUpdateStorage.Update(If(mValue Is Nothing, Nothing, mValue.ToString()), Stale, ConsumeCount)
             RaiseEvent DataUpdate(Me, DataUpdateStorage)
 
             UpdateResult = New Tuple(Of Boolean, t)(True, Data)

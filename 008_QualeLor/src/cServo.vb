@@ -345,7 +345,7 @@ Public Class cServo
     Public Const CST_MODEL_HIGH_TORQUE As String = "DALDAREL-HT1"
 
     Public Const CST_STALL_TORQUE_STANDARD As Double = 14 '14 kg/cm (340 oz/in)
-    Public Const CST_STALL_TORQUE_HIGH_SPEED As Double = 8 '7.8 kg/cm (190 oz/in)
+    Public Const CST_STALL_TORQUE_HIGH_SPEED As Double = 7.8 '7.8 kg/cm (190 oz/in)
     Public Const CST_STALL_TORQUE_HIGH_TORQUE As Double = 29 '29 kg/cm (400 oz/in)
 
     Public Const CST_ID_FIRMWARE_VERSION_MIN As Integer = 0

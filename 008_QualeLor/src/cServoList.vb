@@ -226,12 +226,12 @@ Public Class cServoList
                 Else
                     Console.WriteLine("ERR :: Error while adding servo; ID already exists :: ID = " & ServoIDObtained.ToString)
                 End If
-                ' Back to idle, so later QID tokens update listed servos instead of being taken as
-                ' a new ID.
-                ServoIDObtained = Integer.MinValue 'mark ServoIDObtained as "process fulfilled"
             Else
                 Console.WriteLine("ERR :: no timeout but no valid ID :: " & ServoIDObtained.ToString)
             End If
+            ' Back to idle, after a timeout too, so later QID tokens update listed servos instead of
+            ' being taken as a new ID.
+            ServoIDObtained = Integer.MinValue 'mark ServoIDObtained as "process fulfilled"
         Else
             Console.WriteLine("ERR :: Error while adding servo; port is not connected")
         End If

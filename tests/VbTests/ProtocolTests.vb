@@ -64,8 +64,11 @@ Public Class ServoTests
         Dim Voltage = Servo.Telemetry.Voltage
         Assert.True(Voltage.Stale)
         Assert.False(Voltage.Valid)
+        Dim Updates As New List(Of DataUpdateEventArgs)
+        AddHandler Voltage.DataUpdate, Sub(s, e) Updates.Add(e)
 
         Servo.UpdateTelemetry(New cProtocol.cToken(3, "QV", "12000"))
+        Assert.Equal("12000", Updates.Single().Data)
         Assert.False(Voltage.Stale)
         Assert.Equal(0, Voltage.ConsumeCount)
         Assert.True(Voltage.Valid)
@@ -79,6 +82,11 @@ Public Class ServoTests
         Servo.UpdateTelemetry(New cProtocol.cToken(3, "QT", "21"))
         Assert.Equal(70, Servo.Telemetry.TemperatureF.Peek())
         Assert.Equal(1, Servo.Telemetry.Temperature.ConsumeCount)
+
+        ' A reset string field holds Nothing, which still compares.
+        Servo.Telemetry.Model.Reset()
+        Assert.False(cDataField(Of String).IsEqual(Servo.Telemetry.Model.Peek(), "SIM-A1"))
+        Assert.True(cDataField(Of String).IsEqual(Servo.Telemetry.Model.Peek(), Servo.Telemetry.Model.Peek()))
     End Sub
 
 End Class
