@@ -1,5 +1,5 @@
 ' Stand-in for the framework's charting library (System.Windows.Forms.DataVisualization), which
-' Mono does not implement. It holds only the members cExtendedGraph (004_BrasaTor) uses and keeps
+' Mono does not implement. It holds only the members cExtendedGraph (BrasaTor) uses and keeps
 ' what the code sets on them; it draws no chart.
 Imports System.Collections.ObjectModel
 

@@ -1,4 +1,4 @@
-// Stand-in for the Lz4Net library that cEncryption (003_SytaDor) calls, which no registry serves.
+// Stand-in for the Lz4Net library that cEncryption (SytaDor) calls, which no registry serves.
 // It holds only the calls made there and hands the work on to the served package lz4net
 // (LZ4Codec), whose wrapped blocks carry their own lengths.
 using LZ4;
