@@ -1,6 +1,5 @@
 using SyvoTro;
 using Lz4Net;
-using Microsoft.VisualBasic.CompilerServices;
 using System;
 using System.Linq;
 using System.Security.Cryptography;
@@ -84,14 +83,14 @@ namespace SytaDor
 
     public static int GetMask(int NumBits)
     {
-      NumBits = Math.Max(Math.Min(NumBits, 31), 1);
-      return Convert.ToInt32(Math.Round(Math.Pow(2.0, Convert.ToDouble(NumBits)) - 1.0));
+      NumBits = Math.Max(Math.Min(NumBits, CST_MaxTotalBits), CST_MinTotalBits);
+      return Convert.ToInt32(Math.Round(Math.Pow(2.0, NumBits) - 1.0));
     }
 
     public static int GetRandom(int NumBits)
     {
-      NumBits = Math.Max(Math.Min(NumBits, 31), 1);
-      return RandomGen.Next(cEncryption.GetMask(NumBits));
+      NumBits = Math.Max(Math.Min(NumBits, CST_MaxTotalBits), CST_MinTotalBits);
+      return RandomGen.Next(GetMask(NumBits));
     }
 
     public static byte[] GetIV(int Part1, int Part2, int Part3)
@@ -108,16 +107,14 @@ namespace SytaDor
       try
       {
         ulong[] IVblock = new ulong[2];
-        ulong[] maskedValues = new ulong[7];
-
-        maskedValues = new ulong[] {
+        ulong[] maskedValues = new ulong[] {
                     5296233161787703296L,
                     ((ulong)(Part1 & CST_Mask5)) << 46,
                     4398046511104L,
                     ((ulong)(Part2 & CST_Mask4)) << 38,
                     253403070464L,
                     ((ulong)(Part3 & CST_Mask14)) << 14,
-                    11155L
+                    CST_Val14_I1
                 };
         IVblock[0] = (maskedValues[0] | maskedValues[1] | maskedValues[2] | maskedValues[3] | maskedValues[4] | maskedValues[5] | maskedValues[6]);
         Part1 = Convert.ToInt32(Math.Round((Part1 + 15.5d) % 32.0d));
@@ -125,21 +122,18 @@ namespace SytaDor
         Part3 = Convert.ToInt32(Math.Round((Part3 + 8191.5d) % 16384.0d));
         maskedValues = new ulong[] {
                     15741206597566726144UL,
-                    ((ulong)(Part3 & CST_Mask14)) << CST_Val7_K4,
+                    ((ulong)(Part3 & CST_Mask14)) << 36,
                     27288141824L,
                     ((ulong)(Part1 & CST_Mask5)) << 18,
                     98304L,
-                    ((ulong)(Part2 & CST_Mask4)) << CST_Val6_K1,
-                    619L
+                    ((ulong)(Part2 & CST_Mask4)) << 10,
+                    CST_Val10_I2
                 };
         IVblock[1] = (maskedValues[0] | maskedValues[1] | maskedValues[2] | maskedValues[3] | maskedValues[4] | maskedValues[5] | maskedValues[6]);
-        ret = cEncryption.GetByteArrayFrom64bitBlocks(IVblock, ref IV);
+        ret = GetByteArrayFrom64bitBlocks(IVblock, ref IV);
       }
-      catch (Exception ex)
+      catch (Exception)
       {
-        ProjectData.SetProjectError(ex);
-        Exception exc = ex;
-        ProjectData.ClearProjectError();
       }
 
       return ret;
@@ -159,16 +153,14 @@ namespace SytaDor
       try
       {
         ulong[] Keyblock = new ulong[4];
-        ulong[] maskedValues = new ulong[7];
-
-        maskedValues = new ulong[] {
+        ulong[] maskedValues = new ulong[] {
                     3377699720527872L,
                     ((ulong)(Part1 & CST_Mask5)) << 45,
                     32985348833280L,
                     ((ulong)(Part2 & CST_Mask4)) << 34,
                     2684354560L,
                     ((ulong)(Part3 & CST_Mask14)) << 14,
-                    2300L
+                    CST_Val12_K1
                 };
         Keyblock[0] = (maskedValues[0] | maskedValues[1] | maskedValues[2] | maskedValues[3] | maskedValues[4] | maskedValues[5] | maskedValues[6]);
         Part1 = Convert.ToInt32(Math.Round((Part1 + 7.75d) % 32.0d));
@@ -181,7 +173,7 @@ namespace SytaDor
                     ((ulong)(Part1 & CST_Mask5)) << 47,
                     0L,
                     ((ulong)(Part2 & CST_Mask4)) << 27,
-                    9L
+                    CST_Val6_K2
                 };
         Keyblock[1] = (maskedValues[0] | maskedValues[1] | maskedValues[2] | maskedValues[3] | maskedValues[4] | maskedValues[5] | maskedValues[6]);
         Part1 = Convert.ToInt32(Math.Round((Part1 + 7.75d) % 32.0d));
@@ -194,7 +186,7 @@ namespace SytaDor
                     ((ulong)(Part3 & CST_Mask14)) << 16,
                     610959097856L,
                     ((ulong)(Part1 & CST_Mask5)) << 52,
-                    8646L
+                    CST_Val16_K3
                 };
         Keyblock[2] = (maskedValues[0] | maskedValues[1] | maskedValues[2] | maskedValues[3] | maskedValues[4] | maskedValues[5] | maskedValues[6]);
         Part1 = Convert.ToInt32(Math.Round((Part1 + 7.75d) % 32.0d));
@@ -207,16 +199,13 @@ namespace SytaDor
                     ((ulong)(Part2 & CST_Mask4)) << 37,
                     14761852928L,
                     ((ulong)(Part1 & CST_Mask5)) << 53,
-                    36L
+                    CST_Val7_K4
                 };
         Keyblock[3] = (maskedValues[0] | maskedValues[1] | maskedValues[2] | maskedValues[3] | maskedValues[4] | maskedValues[5] | maskedValues[6]);
-        ret = cEncryption.GetByteArrayFrom64bitBlocks(Keyblock, ref Key);
+        ret = GetByteArrayFrom64bitBlocks(Keyblock, ref Key);
       }
-      catch (Exception ex)
+      catch (Exception)
       {
-        ProjectData.SetProjectError(ex);
-        Exception exc = ex;
-        ProjectData.ClearProjectError();
       }
 
       return ret;
@@ -228,7 +217,7 @@ namespace SytaDor
 
       try
       {
-        int BlockCount = Convert.ToInt32(Math.Round(Convert.ToDouble(Array.Length) / 8.0d));
+        int BlockCount = Convert.ToInt32(Math.Round(Array.Length / 8.0d));
         Output = new ulong[BlockCount];
         if (Output.Length != BlockCount)
         {
@@ -236,31 +225,25 @@ namespace SytaDor
         }
 
         int TargetBlock = 0;
-        int index = Array.GetLowerBound(0);
-        ulong TmpValue;
 
-        int SourceData = Array.GetUpperBound(0);
-        for (var BytePointer = index; BytePointer <= SourceData; BytePointer = checked(BytePointer + 8))
+        for (var BytePointer = Array.GetLowerBound(0); BytePointer <= Array.GetUpperBound(0); BytePointer += 8)
         {
           Output[TargetBlock] = 0UL;
-          int block = 0;
+          int SourceByte = 0;
           do
           {
-            TmpValue = Convert.ToUInt64(Math.Round(Math.Pow(256.0d, Convert.ToDouble(Convert.ToDecimal(7) - Convert.ToDecimal(block)))));
-            Output[TargetBlock] = Output[TargetBlock] + Array[BytePointer + block] * TmpValue;
-            block = checked(block + 1);
+            ulong ByteWeight = Convert.ToUInt64(Math.Round(Math.Pow(256.0d, 7 - SourceByte)));
+            Output[TargetBlock] = Output[TargetBlock] + Array[BytePointer + SourceByte] * ByteWeight;
+            SourceByte++;
           }
-          while (block <= 7);
-          TargetBlock = checked(TargetBlock + 1);
+          while (SourceByte <= 7);
+          TargetBlock++;
         }
 
         ret = true;
       }
-      catch (Exception ex)
+      catch (Exception)
       {
-        ProjectData.SetProjectError(ex);
-        Exception exc = ex;
-        ProjectData.ClearProjectError();
       }
 
       return ret;
@@ -272,37 +255,34 @@ namespace SytaDor
 
       try
       {
-        int BlockCount = checked(checked((int)Array.Length) * 8);
+        int BlockCount = checked(Array.Length * 8);
         Output = new byte[BlockCount];
         if (Output.Length != BlockCount)
         {
           return ret;
         }
 
-        int SourceIndex = 0;
+        int TargetIndex = 0;
 
         for (var i = Array.GetLowerBound(0); i <= Array.GetUpperBound(0); i++)
         {
           var block = Array[i];
           for (int TargetByte = 0; TargetByte <= 7; TargetByte++)
           {
-            ulong tmpby = Convert.ToUInt64(Math.Round(255.0d * Math.Pow(256.0d, Convert.ToDouble(Convert.ToDecimal(7) - Convert.ToDecimal(TargetByte)))));
-            int shift = Convert.ToInt32(Convert.ToDecimal(8) * (Convert.ToDecimal(7) - Convert.ToDecimal(TargetByte)));
-            var NewByte = checked((byte)((block & tmpby) >> shift));
-            block %= tmpby;
-            Output[SourceIndex + TargetByte] = NewByte;
+            ulong ByteMask = Convert.ToUInt64(Math.Round(255.0d * Math.Pow(256.0d, 7 - TargetByte)));
+            int shift = 8 * (7 - TargetByte);
+            var NewByte = checked((byte)((block & ByteMask) >> shift));
+            block %= ByteMask;
+            Output[TargetIndex + TargetByte] = NewByte;
           }
 
-          SourceIndex = SourceIndex + 8;
+          TargetIndex += 8;
         }
 
         ret = true;
       }
-      catch (Exception ex)
+      catch (Exception)
       {
-        ProjectData.SetProjectError(ex);
-        Exception exc = ex;
-        ProjectData.ClearProjectError();
       }
 
       return ret;
@@ -329,11 +309,8 @@ namespace SytaDor
         algorithm.Dispose();
         ret = true;
       }
-      catch (Exception ex)
+      catch (Exception)
       {
-        ProjectData.SetProjectError(ex);
-        Exception exc = ex;
-        ProjectData.ClearProjectError();
       }
 
       return ret;
@@ -362,10 +339,7 @@ namespace SytaDor
       }
       catch (Exception ex)
       {
-        ProjectData.SetProjectError(ex);
-        Exception exc = ex;
-        Console.WriteLine(string.Format("ERR [GDSFB] :: {0}{1}{0}{2}{0}<>{0}", "\r\n", exc.Message, ret));
-        ProjectData.ClearProjectError();
+        Console.WriteLine(string.Format("ERR [GDSFB] :: {0}{1}{0}{2}{0}<>{0}", "\r\n", ex.Message, ret));
       }
 
       return ret;
@@ -380,11 +354,8 @@ namespace SytaDor
         DateTime Today = DateTime.Now;
         ret = GetEncryptedBytes(DataIn, Today.Day, Today.Month, Today.Year, ref DataOut);
       }
-      catch (Exception ex)
+      catch (Exception)
       {
-        ProjectData.SetProjectError(ex);
-        Exception exc = ex;
-        ProjectData.ClearProjectError();
       }
 
       return ret;
@@ -398,11 +369,8 @@ namespace SytaDor
       {
         ret = GetEncryptedBytesFromString(DataIn, GetIV(Part1, Part2, Part3), GetKey(Part1, Part2, Part3), ref DataOut);
       }
-      catch (Exception ex)
+      catch (Exception)
       {
-        ProjectData.SetProjectError(ex);
-        Exception exc = ex;
-        ProjectData.ClearProjectError();
       }
 
       return ret;
@@ -418,10 +386,7 @@ namespace SytaDor
       }
       catch (Exception ex)
       {
-        ProjectData.SetProjectError(ex);
-        Exception exc = ex;
-        Console.WriteLine(string.Format("ERR [GDS] :: {0}{1}{0}{2}{0}<>{0}", "\r\n", exc.Message, ret));
-        ProjectData.ClearProjectError();
+        Console.WriteLine(string.Format("ERR [GDS] :: {0}{1}{0}{2}{0}<>{0}", "\r\n", ex.Message, ret));
       }
 
       return ret;
@@ -438,10 +403,7 @@ namespace SytaDor
       }
       catch (Exception ex)
       {
-        ProjectData.SetProjectError(ex);
-        Exception exc = ex;
-        Console.WriteLine(string.Format("ERR [GCB] :: {0}{1}{0}{2}{0}{3}{0}<>{0}", "\r\n", exc.Message, Olength, ret));
-        ProjectData.ClearProjectError();
+        Console.WriteLine(string.Format("ERR [GCB] :: {0}{1}{0}{2}{0}{3}{0}<>{0}", "\r\n", ex.Message, Olength, ret));
       }
 
       return ret;
@@ -458,10 +420,7 @@ namespace SytaDor
       }
       catch (Exception ex)
       {
-        ProjectData.SetProjectError(ex);
-        Exception exc = ex;
-        Console.WriteLine(string.Format("ERR [GDB] :: {0}{1}{0}{2}{0}{3}{0}<>{0}", "\r\n", exc.Message, Olength, ret));
-        ProjectData.ClearProjectError();
+        Console.WriteLine(string.Format("ERR [GDB] :: {0}{1}{0}{2}{0}{3}{0}<>{0}", "\r\n", ex.Message, Olength, ret));
       }
 
       return ret;
@@ -470,13 +429,13 @@ namespace SytaDor
     public static cHexFile GetHexfileFromEncryptedCompressedData(byte[] EncryptedCompressedContent, int Part1, int Part2, int Part3)
     {
       cHexFile hexFile = null;
-      byte[] TmpBytes_1 = default;
+      byte[] EncryptedContent = default;
       string ReturnedContent = default;
       try
       {
-        GetDecompressedBytes(EncryptedCompressedContent, ref TmpBytes_1);
-        GetDecryptedString(TmpBytes_1, Part1, Part2, Part3, ref ReturnedContent);
-        if (ReturnedContent is object)
+        GetDecompressedBytes(EncryptedCompressedContent, ref EncryptedContent);
+        GetDecryptedString(EncryptedContent, Part1, Part2, Part3, ref ReturnedContent);
+        if (ReturnedContent != null)
         {
           hexFile = new cHexFile(ReturnedContent);
         }
@@ -485,24 +444,21 @@ namespace SytaDor
           ReturnedContent = "";
         }
 
-        System.Security.Cryptography.MD5 md5 = System.Security.Cryptography.MD5.Create();
+        MD5 md5 = MD5.Create();
         string DebugContent;
         byte[] DBG_HashA = md5.ComputeHash(EncryptedCompressedContent);
-        string DBG_InputFile = string.Join(";", cEncryption.GetStringArray(DBG_HashA));
-        byte[] DBG_HashB = md5.ComputeHash(TmpBytes_1);
-        string DBG_Decompress = string.Join(";", cEncryption.GetStringArray(DBG_HashB));
+        string DBG_InputFile = string.Join(";", GetStringArray(DBG_HashA));
+        byte[] DBG_HashB = md5.ComputeHash(EncryptedContent);
+        string DBG_Decompress = string.Join(";", GetStringArray(DBG_HashB));
         byte[] DBG_OrigPayload = Encoding.ASCII.GetBytes(ReturnedContent);
         byte[] DBG_HashC = md5.ComputeHash(DBG_OrigPayload);
-        string DBG_OutputFile = string.Join(";", cEncryption.GetStringArray(DBG_HashC));
-        DebugContent = string.Format("{0}< Debug output >{0}{1};{2};{0}{3};{4};{0}{5};{6};{0}", "\r\n", EncryptedCompressedContent.Count(), DBG_InputFile, TmpBytes_1.Count(), DBG_Decompress, ReturnedContent.Length, DBG_OutputFile);
+        string DBG_OutputFile = string.Join(";", GetStringArray(DBG_HashC));
+        DebugContent = string.Format("{0}< Debug output >{0}{1};{2};{0}{3};{4};{0}{5};{6};{0}", "\r\n", EncryptedCompressedContent.Count(), DBG_InputFile, EncryptedContent.Count(), DBG_Decompress, ReturnedContent.Length, DBG_OutputFile);
         Console.WriteLine(string.Format("ERR [GDB] :: {0}{1}{0}", "\r\n", DebugContent));
       }
       catch (Exception ex)
       {
-        ProjectData.SetProjectError(ex);
-        Exception exc = ex;
-        Console.WriteLine(string.Format("ERR [GDB] :: {0}{1}{0}", "\r\n", exc.Message));
-        ProjectData.ClearProjectError();
+        Console.WriteLine(string.Format("ERR [GDB] :: {0}{1}{0}", "\r\n", ex.Message));
       }
 
       return hexFile;
@@ -511,8 +467,7 @@ namespace SytaDor
     private static string[] GetStringArray(byte[] Bytes)
     {
       string[] output = new string[Bytes.Count()];
-      var index = Bytes.GetUpperBound(0);
-      for (int i = 0; i <= index; i++)
+      for (int i = 0; i <= Bytes.GetUpperBound(0); i++)
       {
         output[i] = Bytes[i].ToString();
       }
