@@ -306,7 +306,7 @@ Public Class cExtendedGraph
     End Sub
 
     Private Sub InitGraphOptions()
-        Dim AllSeriesOptions(5 - 1) As sOptionsSeries
+        Dim AllSeriesOptions(CST_NumSeries - 1) As sOptionsSeries
 
         AllSeriesOptions(0) = New sOptionsSeries(True, True, CST_SeriesColor(eSeries.Position))
         AllSeriesOptions(1) = New sOptionsSeries(True, True, CST_SeriesColor(eSeries.Speed))
@@ -325,7 +325,7 @@ Public Class cExtendedGraph
         '
         ' Graph Chart Areas
         '
-        For i As Integer = 0 To 4 Step 1
+        For i As Integer = 0 To CST_NumSeries - 1 Step 1
             ' Areas 0-4 hold the plotted lines and areas 5-9 each hold one Y axis. All ten cover
             ' the whole control and overlap; only their inner plot positions differ.
             TGraph.ChartAreas.Add(New DataVisualization.Charting.ChartArea(String.Format("ChartArea_Graph{0}", i)))
@@ -338,9 +338,9 @@ Public Class cExtendedGraph
         '
         ' Y Axis Chart Areas
         '
-        For i As Integer = 0 To 4 Step 1
+        For i As Integer = 0 To CST_NumSeries - 1 Step 1
             TGraph.ChartAreas.Add(New DataVisualization.Charting.ChartArea(String.Format("ChartArea_YAxis{0}", i)))
-            With TGraph.ChartAreas(i + 5)
+            With TGraph.ChartAreas(i + CST_NumSeries)
                 .BackColor = Color.Transparent
                 .Position.FromRectangleF(New RectangleF(0, 0, 100, 100))
             End With
@@ -365,7 +365,7 @@ Public Class cExtendedGraph
 
     Private Sub InitSeries()
 
-        For j As Integer = 0 To 4 Step 1
+        For j As Integer = 0 To CST_NumSeries - 1 Step 1
             TGraph.Series.Add(New DataVisualization.Charting.Series)
             With TGraph.Series(j)
                 ' Series j is bound to area j, so eSeries doubles as the index of both the series
@@ -383,12 +383,12 @@ Public Class cExtendedGraph
             End With
         Next
 
-        ' Series 5-9 mirror series 0-4 in the axis areas (index + 5). Each carries the same
+        ' Series 5-9 mirror series 0-4 in the axis areas (index + CST_NumSeries). Each carries the same
         ' points, so its Y labels scale to the same data range as the visible line.
-        For j As Integer = 0 To 4 Step 1
+        For j As Integer = 0 To CST_NumSeries - 1 Step 1
             TGraph.Series.Add(New DataVisualization.Charting.Series)
-            With TGraph.Series(j + 5)
-                .ChartArea = TGraph.ChartAreas(j + 5).Name
+            With TGraph.Series(j + CST_NumSeries)
+                .ChartArea = TGraph.ChartAreas(j + CST_NumSeries).Name
                 .Name = String.Format("{1}_YAxis{0}", j, CST_SeriesName(j))
 
                 .Color = Color.Transparent
@@ -419,7 +419,7 @@ Public Class cExtendedGraph
         '
         ' Graphs - Clearing all the unfortunate defaults AND setting some other common attributes
         '
-        For i As Integer = 0 To 4 Step 1
+        For i As Integer = 0 To CST_NumSeries - 1 Step 1
             With TGraph.ChartAreas(i)
                 With .AxisX
                     .Enabled = DataVisualization.Charting.AxisEnabled.False
@@ -458,7 +458,7 @@ Public Class cExtendedGraph
             '
             ' Y Axis - Clearing all the unfortunate defaults AND setting some other common attributes
             '
-            With TGraph.ChartAreas(i + 5)
+            With TGraph.ChartAreas(i + CST_NumSeries)
                 With .AxisX
                     .Enabled = DataVisualization.Charting.AxisEnabled.False
                     .LabelStyle.Enabled = False
@@ -535,14 +535,14 @@ Public Class cExtendedGraph
         ' AKA IS REQUIRED FOR PROPER DISPLAY OF EVERYTHING NOT TO THE EDGES OF CONTROL
         '
         Try
-            For i As Integer = 0 To 4
+            For i As Integer = 0 To CST_NumSeries - 1
                 ' Every graph area's plot starts after all Y axis strips and stops at the right
                 ' border, so the five lines overlay one another exactly.
                 TGraph.ChartAreas(i).InnerPlotPosition.FromRectangleF(New RectangleF(CSng(ChartArea_PosX(0)), CSng(ChartArea_PosY(0)), CSng(100 - ChartArea_PosX(0) - ChartArea_RHS_Border), (100 - ChartArea_PosY(0)) - ChartArea_PosY(1)))
 
                 ' Each axis area i is only ChartArea_Axis_Width wide, starting at its own offset,
                 ' so its Y labels sit in a separate strip left of the plots.
-                TGraph.ChartAreas(i + 5).InnerPlotPosition.FromRectangleF(New RectangleF(CSng(ChartArea_PosX(i)), CSng(ChartArea_PosY(0)), CSng(ChartArea_Axis_Width), (100 - ChartArea_PosY(0)) - ChartArea_PosY(1)))
+                TGraph.ChartAreas(i + CST_NumSeries).InnerPlotPosition.FromRectangleF(New RectangleF(CSng(ChartArea_PosX(i)), CSng(ChartArea_PosY(0)), CSng(ChartArea_Axis_Width), (100 - ChartArea_PosY(0)) - ChartArea_PosY(1)))
             Next
 
         Catch ex As Exception
@@ -625,7 +625,7 @@ Public Class cExtendedGraph
 
                     Dim FahrenheitTelemetry = New LinkedList(Of sSeriesTelemetryPoint)
                     TGraph.Series(CST_NumSeries - 1).Points.Clear()
-                    TGraph.Series(CST_NumSeries - 1 + 5).Points.Clear()
+                    TGraph.Series(eSeries.Temperature + CST_NumSeries).Points.Clear()
 
                     For Each ptPoint In Telemetry(CST_NumSeries - 1)
                         Dim fahrenheit = ptPoint.Value * 1.8 + 32
@@ -634,14 +634,14 @@ Public Class cExtendedGraph
                         ' X values are graph time in seconds, matching how inserts plot points.
                         Dim xVal As Double = ptPoint.TimeStampGraph / 1000
                         TGraph.Series(CST_NumSeries - 1).Points.AddXY(xVal, fahrenheit)
-                        TGraph.Series(CST_NumSeries - 1 + 5).Points.AddXY(xVal, fahrenheit)
+                        TGraph.Series(eSeries.Temperature + CST_NumSeries).Points.AddXY(xVal, fahrenheit)
                     Next
                     Telemetry(CST_NumSeries - 1) = FahrenheitTelemetry
                 ElseIf GraphOptions.TempCF = sOptionsGraph.eTempCF.Fahrenheit Then
                     NewTemperatureCF = sOptionsGraph.eTempCF.Celsius
 
                     TGraph.Series(CST_NumSeries - 1).Points.Clear()
-                    TGraph.Series(CST_NumSeries - 1 + 5).Points.Clear()
+                    TGraph.Series(eSeries.Temperature + CST_NumSeries).Points.Clear()
                     Dim CelsiusTelemetry = New LinkedList(Of sSeriesTelemetryPoint)
                     For Each ptPoint In Telemetry(CST_NumSeries - 1)
                         Dim celsius = (ptPoint.Value - 32) * (5 / 9)
@@ -649,7 +649,7 @@ Public Class cExtendedGraph
                         CelsiusTelemetry.AddLast(New sSeriesTelemetryPoint(celsius, ptPoint.TimeStampReal, ptPoint.TimeStampGraph, ptPoint.Record))
                         Dim xVal As Double = ptPoint.TimeStampGraph / 1000
                         TGraph.Series(CST_NumSeries - 1).Points.AddXY(xVal, celsius)
-                        TGraph.Series(CST_NumSeries - 1 + 5).Points.AddXY(xVal, celsius)
+                        TGraph.Series(eSeries.Temperature + CST_NumSeries).Points.AddXY(xVal, celsius)
                     Next
                     Telemetry(CST_NumSeries - 1) = CelsiusTelemetry
                 End If
@@ -657,9 +657,9 @@ Public Class cExtendedGraph
                 '
                 ' Nice to have actually show something where we've just removed all the points
                 '
-                If (TGraph.Series(CST_NumSeries - 1 + 5).Points.Count = 0) Then
-                    TGraph.Series(CST_NumSeries - 1 + 5).Points.AddXY(0, 0)
-                    TGraph.Series(CST_NumSeries - 1 + 5).Points.AddXY(0, 20)
+                If (TGraph.Series(eSeries.Temperature + CST_NumSeries).Points.Count = 0) Then
+                    TGraph.Series(eSeries.Temperature + CST_NumSeries).Points.AddXY(0, 0)
+                    TGraph.Series(eSeries.Temperature + CST_NumSeries).Points.AddXY(0, 20)
                 End If
 
                 ' TempCF is switched only after the history is converted; inserts read it to pick
@@ -711,7 +711,7 @@ Public Class cExtendedGraph
 
         ' Only Speed to Temperature (1-4) are accepted. Position's area is the one showing the X
         ' labels and grid, and SeriesOptions has no Status entry. Only the graph area is hidden;
-        ' its Y axis area at index + 5 stays visible.
+        ' its Y axis area at index + CST_NumSeries stays visible.
         If nvSeries < 1 Or nvSeries > 4 Then Return False
 
         Try
@@ -815,7 +815,7 @@ Public Class cExtendedGraph
                     If (Series <> eSeries.Status) Then
                         With ptPoint
                             TGraph.Series(Series).Points.AddXY(GraphElapsedTime_Sec, .Value)
-                            TGraph.Series(Series + 5).Points.AddXY(GraphElapsedTime_Sec, .Value)
+                            TGraph.Series(Series + CST_NumSeries).Points.AddXY(GraphElapsedTime_Sec, .Value)
                         End With
                     End If
                 Next
@@ -868,7 +868,7 @@ Public Class cExtendedGraph
                     End If
 
                     ' Update the Axis
-                    For i As Integer = 0 To 4
+                    For i As Integer = 0 To CST_NumSeries - 1
                         With TGraph.ChartAreas(i).AxisX
                             .Minimum = AxisMin
                             .Maximum = AxisMax
@@ -932,7 +932,7 @@ Public Class cExtendedGraph
                     ' Graph milliseconds to seconds. Example: 31200 ms plots at x = 31.2.
                     Dim ptPointGraphElapsedTimeSec As Double = .TimeStampGraph / 1000
                     TGraph.Series(Series).Points.AddXY(ptPointGraphElapsedTimeSec, .Value)
-                    TGraph.Series(Series + 5).Points.AddXY(ptPointGraphElapsedTimeSec, .Value)
+                    TGraph.Series(Series + CST_NumSeries).Points.AddXY(ptPointGraphElapsedTimeSec, .Value)
 
                     Dim AxisMin As Double = TGraph.ChartAreas(Series).AxisX.Minimum
                     Dim AxisMax As Double = TGraph.ChartAreas(Series).AxisX.Maximum
@@ -975,7 +975,7 @@ Public Class cExtendedGraph
                         End If
 
                         ' Update the Axis
-                        For i As Integer = 0 To 4
+                        For i As Integer = 0 To CST_NumSeries - 1
                             With TGraph.ChartAreas(i).AxisX
                                 .Minimum = AxisMin
                                 .Maximum = AxisMax
@@ -1045,7 +1045,7 @@ Public Class cExtendedGraph
                 Telemetry(Series).Clear()
                 If Series <> eSeries.Status Then
                     TGraph.Series(Series).Points.Clear()
-                    TGraph.Series(Series + 5).Points.Clear()
+                    TGraph.Series(Series + CST_NumSeries).Points.Clear()
                 End If
 
                 TGraph.Refresh()
