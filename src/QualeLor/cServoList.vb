@@ -20,13 +20,13 @@ Public Class cServoList
     ''' Sentinel entries. They are compared by reference in IsRealServo and never stored in Servos
     ''' or ServosID.
     ''' </summary>
-    Private Shared _EmptyServo As New cServo("None (#255)", 255, "")
+    Private Shared _EmptyServo As New cServo("None (#255)", cServo.CST_ID_AUTO, "")
     Public Shared ReadOnly Property BroadcastServo As cServo
         Get
             Return _BroadcastServo
         End Get
     End Property
-    Private Shared _BroadcastServo As New cServo("All (#254)", 254, "")
+    Private Shared _BroadcastServo As New cServo("All (#254)", cServo.CST_ID_BROADCAST, "")
     Public Shared ReadOnly Property InListServo As cServo
         Get
             Return _InListServo
@@ -400,7 +400,7 @@ Public Class cServoList
         Try
             ' The string is converted to Integer on assignment. Cancel or non-numeric input
             ' throws, leaves ServoID at -1, and that value still goes to Servo_Add.
-            ServoID = InputBox(String.Format("Enter a valid ID ({0}-{1})", 0, 250), Title:="Adding a servo manually", DefaultResponse:=ServoID.ToString)
+            ServoID = InputBox(String.Format("Enter a valid ID ({0}-{1})", cServo.CST_ID_VALID_MIN, cServo.CST_ID_VALID_MAX), Title:="Adding a servo manually", DefaultResponse:=ServoID.ToString)
         Catch ex As Exception
             Console.WriteLine("ERR :: Failed to add ID = " & ServoID.ToString & vbCrLf & "ErrMsg = " & ex.Message)
         End Try
@@ -583,10 +583,10 @@ Public Class cServoList
     Private Sub btnPoll_Click(sender As Object, e As EventArgs) Handles btnPoll.Click
         If Me.Port.IsConnected Then
 
-            MessageBox.Show("The polling will take ~12.5 s during which interface the interface will freeze. Please be patient! ;)", String.Format("Polling servos [{0}, {1}]", 0, 250), MessageBoxButtons.OK, MessageBoxIcon.Information)
+            MessageBox.Show("The polling will take ~12.5 s during which interface the interface will freeze. Please be patient! ;)", String.Format("Polling servos [{0}, {1}]", cServo.CST_ID_VALID_MIN, cServo.CST_ID_VALID_MAX), MessageBoxButtons.OK, MessageBoxIcon.Information)
 
             Dim ReturnTuple As Tuple(Of Boolean, cServo)
-            For ID As Integer = 0 To 250
+            For ID As Integer = cServo.CST_ID_VALID_MIN To cServo.CST_ID_VALID_MAX
                 ReturnTuple = Servo_Poll(ID)
                 Console.WriteLine("INF :: [btnPoll.Click] :: Servo ID {0} = {1}", ID, ReturnTuple.Item1)
                 Application.DoEvents()
