@@ -185,7 +185,7 @@ Public Class cExtendedComboBox
     ' Context menu will be displayed at the location defined by the ContextMenuLocation variable
     Private ContextMenuLocation As Point
 
-    Public Sub New(ByVal mListItems As LinkedList(Of sDataRow), ByVal mImageAtRest As Image, ByVal mImageHighlight As Image, ByVal mImageRegionPressedPair As LinkedList(Of cImageRegionPair), ByVal mImageDisabled As Image, ByVal mHighlight As Color, Optional ByVal mShadowOpacity As Integer = 83, Optional ByVal WhiteTextBox As Boolean = False,
+    Public Sub New(ByVal mListItems As LinkedList(Of sDataRow), ByVal mImageAtRest As Image, ByVal mImageHighlight As Image, ByVal mImageRegionPressedPair As LinkedList(Of cImageRegionPair), ByVal mImageDisabled As Image, ByVal mHighlight As Color, Optional ByVal mShadowOpacity As Integer = CST_Default_Shadow_Opacity, Optional ByVal WhiteTextBox As Boolean = False,
                    Optional ByVal mDefaultIndex As Integer = 0,
                    Optional ByRef mOwner As cControlBox = Nothing,
                    Optional ByVal mSize As cControlBox.eControlBoxSize = cControlBox.eControlBoxSize.Standard)
